@@ -154,6 +154,13 @@ L0:
 L0:
     End Function
     ''' <summary>
+    ''' The buttons PresetMode_Text asks Cypher for.
+    ''' </summary>
+    Public Enum PresetDialogFlags
+        OkCancel = 0
+        Ok = 1
+    End Enum
+    ''' <summary>
     ''' Cypher Integration
     ''' </summary>
     Public Function PresetMode_Text(ByVal Code As String,

@@ -986,7 +986,7 @@ Friend Class Startup
 
         With WsBrowseMi
             .Text = "Browse"
-            AddHandler .Click, AddressOf Switcher.BrowseWallpaper
+            AddHandler .Click, AddressOf WS_BrowseMI_Click
         End With
 
         With WSHelpCentreMI
@@ -1050,6 +1050,10 @@ Friend Class Startup
 
     Protected Friend Sub WS_ShowMI_Click(ByVal sender As Object, ByVal e As EventArgs)
         Visibility(2)
+    End Sub
+
+    Protected Friend Sub WS_BrowseMI_Click(ByVal sender As Object, ByVal e As EventArgs)
+        Switcher.BrowseWallpaper()
     End Sub
 
     Protected Friend Sub WS_HelpCentreMI_Click(ByVal sender As Object, ByVal e As EventArgs)
@@ -1156,7 +1160,7 @@ Friend Class Startup
         End Try
     End Sub
 
-    Protected Friend Sub WS_Exit(ByVal sender As Object, ByVal e As EventArgs, Optional ByVal x As Boolean = Nothing)
+    Protected Friend Sub WS_Exit(ByVal sender As Object, ByVal e As EventArgs)
         Try
             If Wallpaper_Switcher.PresetMode_Text("Are you sure you want to exit?", 0, Nothing) = DialogResult.OK Then
                 ' Settings are saved first because WS_Notification_ThreadExit reads the window's

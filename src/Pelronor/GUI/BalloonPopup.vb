@@ -148,6 +148,8 @@ Namespace Pelronor.GUI
         Protected Friend Property BalloonStartPosition As BalloonStartPositionStates
             Set(ByVal value As BalloonStartPositionStates)
                 bStartPosition = value
+                ' The caller's place on screen, which cases 1 and 4 place the balloon against.
+                If Owner IsNot Nothing AndAlso BalloonCaller IsNot Nothing Then tempLocation = Owner.PointToScreen(BalloonCaller.Location)
 
                 'Set system default positions
                 If bStartPosition <> 0 Then Me.StartPosition = FormStartPosition.Manual
