@@ -710,6 +710,8 @@ L0:
     ''' </summary>
     Protected Function CreateThumbnail(ByVal fileLocation As String) As Bitmap
         Try
+            ' As in BrowseWallpaper, for GDI+ under Mono.
+            fileLocation = fileLocation.Replace("\"c, Path.DirectorySeparatorChar)
             Using sourceImage As New Bitmap(Bitmap.FromFile(fileLocation))
                 Dim newThumbnail As New Bitmap(115, 65)
                 Using grp As Graphics = Graphics.FromImage(newThumbnail)
@@ -752,6 +754,8 @@ L0:
     ''' </summary>
     Protected Friend Function ExportWallpaper(ByVal ImageLocation As String) As Boolean 'Exports Bmp file for ImageLoc
         Try
+            ' As in BrowseWallpaper, for GDI+ under Mono.
+            ImageLocation = ImageLocation.Replace("\"c, Path.DirectorySeparatorChar)
             Using baseImage As New Bitmap(Bitmap.FromFile(ImageLocation))
                 Using exportImage As Bitmap = New Bitmap(CType(baseImage.Width, Integer), CType(baseImage.Height, Integer))
                     Using grp As Graphics = Graphics.FromImage(exportImage)
@@ -1510,6 +1514,9 @@ L0:
     ''' </summary>
     Public Function BrowseWallpaper(ByVal imageLocation As String, Optional clearPosition As Boolean = True, Optional ByVal supressDialogs As Boolean = False, Optional ByVal overrideImmediate As OverrideImmediateSwitch = OverrideImmediateSwitch.DONT_OVERRIDE) As Boolean
         Try
+            ' Slot paths join Dir and "\" & file; GDI+ under Mono opens only '/' paths. On Windows
+            ' this changes nothing.
+            imageLocation = imageLocation.Replace("\"c, Path.DirectorySeparatorChar)
             ' A missing file shows a message and reopens the browser. This repeats until a valid
             ' file is chosen or the dialog is cancelled.
             If File.Exists(imageLocation) Then

@@ -27,7 +27,11 @@ Friend Class Startup
     ''' </summary>
     Protected Friend Shared CoreSTR As Object = Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "CoreSTR", "C:\Program Files\Pelronor\Launcher\")
     Protected Friend Shared InstallSTR As Object = Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "InstallSTR", "C:\Program Files\Pelronor\")
-    Protected Friend Shared WSAppData As Object = Registry.GetValue("HKEY_CURRENT_USER\Volatile Environment", "APPDATA", Nothing) + "\Pelronor\" + Application.ProductName + "\"
+    ''' <summary>
+    ''' Built with '\'; the separators become the system's, since GDI+ under Mono saves and opens
+    ''' only '/' paths. On Windows this changes nothing.
+    ''' </summary>
+    Protected Friend Shared WSAppData As Object = (Registry.GetValue("HKEY_CURRENT_USER\Volatile Environment", "APPDATA", Nothing) + "\Pelronor\" + Application.ProductName + "\").Replace("\"c, Path.DirectorySeparatorChar)
     Protected Friend Const HkcuRegSTR As String = "Software\Pelronor\Wallpaper Switcher"
     Protected Friend Const HkcuConfigRegSTR As String = "Software\Pelronor\Wallpaper Switcher\Config"
     Protected Friend Const HkcuFavRegSTR As String = "Software\Pelronor\Wallpaper Switcher\Favorites"
@@ -1234,12 +1238,12 @@ Friend Class Startup
     Private Shared Sub WSNotify_ClickHandler(sender As Object, e As MouseEventArgs)
         Try
             If e.Button = MouseButtons.Left Then 'Check that it is the correct button, else ignore
-                ' NotifyIcon reports the click of a single click with Clicks = 0 and a double
-                ' click with Clicks = 2. The first half of a double click also arrives here as
-                ' Clicks = 0 and starts the timer. Case 2 must stop that timer, or the
-                ' single-click action would also fire.
+                ' Windows' NotifyIcon reports the click of a single click with Clicks = 0, Mono's
+                ' with Clicks = 1, and a double click with Clicks = 2. The first half of a double
+                ' click also arrives here as a single click and starts the timer. Case 2 must stop
+                ' that timer, or the single-click action would also fire.
                 Select Case e.Clicks
-                    Case 0
+                    Case 0, 1
                         If isDoubleClick Then 'If this is a doubleclick, ignore it.
                             Exit Sub
                         End If

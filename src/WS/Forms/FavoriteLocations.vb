@@ -286,12 +286,13 @@ Partial Public Class FavoriteLocations
                 locationDialog.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Desktop)
                 If locationDialog.ShowDialog(Me.Handle) Then
                     Dim locationPath As String = locationDialog.SelectedPath
-                    ' A path with no backslash is dropped and the method returns False. Otherwise
-                    ' the stored value is "name|path", where name is the last path segment. For
-                    ' example, "C:\Pictures\Walls" becomes "Walls|C:\Pictures\Walls", and a drive
-                    ' root "D:\" becomes "|D:\" with an empty name.
-                    If locationPath.Contains("\") Then
-                        locationPath = String.Concat(locationPath.Substring(locationPath.LastIndexOf("\"c) + 1), _
+                    ' A path with no separator ("\" on Windows, "/" under Mono) is dropped and the
+                    ' method returns False. Otherwise the stored value is "name|path", where name is
+                    ' the last path segment. For example, "C:\Pictures\Walls" becomes
+                    ' "Walls|C:\Pictures\Walls", and a drive root "D:\" becomes "|D:\" with an
+                    ' empty name.
+                    If locationPath.Contains(Path.DirectorySeparatorChar) Then
+                        locationPath = String.Concat(locationPath.Substring(locationPath.LastIndexOf(Path.DirectorySeparatorChar) + 1), _
                                                      "|", locationPath)
                         ' Returns True only when both the save and the reload succeed.
                         If Locations.SetFavoriteLocation(Me.LocationSubKey, Me.LocationPrefix, locationPath) _
