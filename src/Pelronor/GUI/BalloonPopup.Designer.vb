@@ -18,6 +18,15 @@ Namespace Pelronor.GUI
         End Sub
 
         ''' <summary>
+        ''' Shown balloons take the focus, as Show gives it on Windows, so that Escape and
+        ''' ExitOnDeactivate reach them under Mono's window managers too.
+        ''' </summary>
+        Protected Overrides Sub OnShown(ByVal e As EventArgs)
+            MyBase.OnShown(e)
+            Me.Activate()
+        End Sub
+
+        ''' <summary>
         ''' The drag start: OnMouseMove adds mouseOffset to MousePosition to place the balloon.
         ''' </summary>
         Private Sub BalloonControlMouseDownEvent(ByVal sender As Object, ByVal e As MouseEventArgs)
