@@ -15,8 +15,8 @@ Namespace WS.PositionWallpaper
 
         Public Shared ReadOnly positionGradientDarkColor As Color = Color.FromArgb(210, 210, 210)
 
-        Private Const PreviewMaxWidth As Integer = 360
-        Private Const PreviewMaxHeight As Integer = 200
+        Private Const PreviewMaxWidth As Integer = 320
+        Private Const PreviewMaxHeight As Integer = 180
 
         Protected Friend positionBalloon As New BalloonPopup
         Private ReadOnly headerLabel As New Label
