@@ -92,13 +92,17 @@ Namespace WS.Api
                     Dim nextKeyName = prefix & "_location"
                     Dim counter As Integer = 0
 
-                    ' The new suffix is the number of matching names: with _location000 and
-                    ' _location001 present, the value is written as _location002.
+                    ' The new suffix starts at the number of matching names and moves past taken
+                    ' ones: with _location000 and _location001 present, the value is written as
+                    ' _location002; with _location000 and _location002, as _location003.
                     For Each valueName As String In k.GetValueNames
                         If System.Text.RegularExpressions.Regex.IsMatch(valueName, "^" & nextKeyName & "\d\d\d$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
                             counter = counter + 1
                         End If
                     Next
+                    While k.GetValue(nextKeyName & counter.ToString.PadLeft(3, "0"c)) IsNot Nothing
+                        counter = counter + 1
+                    End While
 
                     k.SetValue(nextKeyName & counter.ToString.PadLeft(3, "0"c), value, RegistryValueKind.String)
                     k.Close()
