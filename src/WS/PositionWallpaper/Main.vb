@@ -136,8 +136,11 @@ Namespace WS.PositionWallpaper
             Try
                 Dim screenSize As Size = Screen.PrimaryScreen.Bounds.Size
                 Dim cropSize As New Size(Math.Min(screenSize.Width, sourceImage.Width), Math.Min(screenSize.Height, sourceImage.Height))
-                Dim cropLocation As New Point(Math.Min(CInt(frame.X / previewScale), sourceImage.Width - cropSize.Width), _
-                                              Math.Min(CInt(frame.Y / previewScale), sourceImage.Height - cropSize.Height))
+                ' The frame's free travel in the preview maps onto the crop's in the source, so a
+                ' frame at an edge crops at that edge.
+                Dim freeTravel As New Size(previewBox.Width - frame.Width, previewBox.Height - frame.Height)
+                Dim cropLocation As New Point(If(freeTravel.Width > 0, CInt(frame.X / freeTravel.Width * (sourceImage.Width - cropSize.Width)), 0), _
+                                              If(freeTravel.Height > 0, CInt(frame.Y / freeTravel.Height * (sourceImage.Height - cropSize.Height)), 0))
 
                 Using crop As New Bitmap(cropSize.Width, cropSize.Height)
                     Using grp As Graphics = Graphics.FromImage(crop)
