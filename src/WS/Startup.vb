@@ -230,9 +230,10 @@ Friend Class Startup
 
         Try
             ' Slot style 1 tiles, 2 stretches and 3 centres. A missing or unknown style is treated
-            ' as 2. Windows keeps these two values as strings, so they are written as REG_SZ, from
-            ' string values, which Mono's registry needs for REG_SZ. They are written before the
-            ' wallpaper is set so the new style is in place when the image is applied.
+            ' as 2. Windows keeps these two values as strings, so they are written as REG_SZ and
+            ' passed as strings, since Mono's registry takes nothing else for REG_SZ. They are
+            ' written before the wallpaper is set so the new style is in place when the image is
+            ' applied.
             Select Case CInt(Registry.GetValue(RegSTR, "Wall" + Switcher.CurrentWallaperSlot + "_Style", 2))
                 Case 1
                     Registry.SetValue(ControlPanelRegSTR, "TileWallpaper", "1", RegistryValueKind.String)

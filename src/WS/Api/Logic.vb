@@ -7,10 +7,10 @@ Namespace WS.Api
     ''' </summary>
     Public Class Logic
 
-        Private ReadOnly switcherForm As Switcher
-
+        ''' <summary>
+        ''' Created by the window it serves, which its one member does not need.
+        ''' </summary>
         Public Sub New(ByVal form As Switcher)
-            switcherForm = form
         End Sub
 
         ''' <summary>
