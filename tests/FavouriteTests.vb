@@ -7,12 +7,6 @@ Imports WallpaperSwitcher.WS
 ''' </summary>
 Public Class FavouriteTests
 
-    Private Shared Function LoadIntoSlotOne(ByVal name As String) As Switcher
-        Dim form As Switcher = ShownSwitcher()
-        Assert.True(form.BrowseWallpaper(WritePicture(name, 320, 200), True, True, Switcher.OverrideImmediateSwitch.OVERRIDE_SKIP))
-        Return form
-    End Function
-
     Private Shared Function FavouriteValues() As Dictionary(Of String, Object)
         Using favourites As RegistryKey = Registry.CurrentUser.OpenSubKey(FavoritesKey)
             Return favourites.GetValueNames().ToDictionary(Function(n) n, Function(n) favourites.GetValue(n))

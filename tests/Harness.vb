@@ -92,6 +92,15 @@ Friend Module Harness
     End Function
 
     ''' <summary>
+    ''' The shown window with a new picture of the given size loaded into slot One, without dialogs.
+    ''' </summary>
+    Friend Function LoadIntoSlotOne(ByVal name As String, Optional ByVal width As Integer = 320, Optional ByVal height As Integer = 200) As Switcher
+        Dim form As Switcher = ShownSwitcher()
+        Assert.True(form.BrowseWallpaper(WritePicture(name, width, height), True, True, Switcher.OverrideImmediateSwitch.OVERRIDE_SKIP))
+        Return form
+    End Function
+
+    ''' <summary>
     ''' Clicks the button named buttonText in each modal dialog that opens while action runs.
     ''' </summary>
     Friend Sub Answer(ByVal buttonText As String, ByVal action As Action)

@@ -18,8 +18,7 @@ Public Class MonoTests
     <Fact>
     Public Sub GetWallpaperLocation_ExportsAMissingCopyAgain()
         RunFresh(Sub()
-                     Dim form As Switcher = ShownSwitcher()
-                     Assert.True(form.BrowseWallpaper(WritePicture("exported.png", 320, 200), True, True, Switcher.OverrideImmediateSwitch.OVERRIDE_SKIP))
+                     Dim form As Switcher = LoadIntoSlotOne("exported.png")
                      File.Delete(Startup.WSAppData & "Current_WallOne.bmp")
 
                      Assert.Equal(Startup.WSAppData & "Current_WallOne.bmp", form.GetWallpaperLocation(False))
@@ -30,8 +29,7 @@ Public Class MonoTests
     <Fact>
     Public Sub AddFavorite_OfAPositionedSlot_KeepsItsThumbnailAndBitmap()
         RunFresh(Sub()
-                     Dim form As Switcher = ShownSwitcher()
-                     Assert.True(form.BrowseWallpaper(WritePicture("positioned.png", 320, 200), True, True, Switcher.OverrideImmediateSwitch.OVERRIDE_SKIP))
+                     Dim form As Switcher = LoadIntoSlotOne("positioned.png")
                      Registry.SetValue(SettingsKey, "WallOne_Positioned", 1, RegistryValueKind.DWord)
 
                      form.SetFavorite(Switcher.WallpaperFavorite, EventArgs.Empty)

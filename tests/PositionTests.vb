@@ -13,8 +13,7 @@ Public Class PositionTests
     ''' on the thumbnail, drags its frame by (dx, dy) and applies. Returns the crop file.
     ''' </summary>
     Private Shared Function PositionLargePicture(ByVal dx As Integer, ByVal dy As Integer) As String
-        Dim form As Switcher = ShownSwitcher()
-        Assert.True(form.BrowseWallpaper(WritePicture("large.png", ScreenSize.Width + 400, ScreenSize.Height + 300), True, True, Switcher.OverrideImmediateSwitch.OVERRIDE_SKIP))
+        Dim form As Switcher = LoadIntoSlotOne("large.png", ScreenSize.Width + 400, ScreenSize.Height + 300)
         form.Control_MouseClick(Switcher.ThumbnailImage, New MouseEventArgs(MouseButtons.Middle, 1, 0, 0, 0))
 
         Dim balloon As BalloonPopup = Application.OpenForms.OfType(Of BalloonPopup).Single()
