@@ -1259,6 +1259,7 @@ L0:
                 ' DefClose must be True before Restart. Otherwise FormClosing cancels the close
                 ' and only minimizes the window.
                 DefClose = True
+                WSNotification.Dispose()
                 Application.Restart()
             ElseIf connectionString = "0a04" Then
                 ' With DefClose False, Close ends up in FormClosing, which cancels and minimizes

@@ -1050,6 +1050,7 @@ Friend Class Startup
         ' The flag is cleared before restarting, so the new instance does not show Restart again.
         Registry.SetValue(RegSTR, "/R", 0)
         Switcher.DefClose = True
+        WSNotification.Dispose()
         Application.Restart()
     End Sub
 
