@@ -1,5 +1,5 @@
-' Stand-in for the vendor's installer and for the values Windows keeps per user session:
-' writes the registry values the program reads (Mono keeps its registry in files).
+' Stand-in for the vendor's installer and for what Windows keeps per user: writes the registry
+' values the program reads (Mono keeps its registry in files) and makes the per-user folders.
 Imports System
 Imports System.IO
 Imports Microsoft.Win32
@@ -11,6 +11,7 @@ Module Setup
         Dim installStr As String = Path.GetDirectoryName(bin) & Path.DirectorySeparatorChar
         Dim appData As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
         Directory.CreateDirectory(appData)
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.Desktop))
         Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "CoreSTR", coreStr)
         Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "InstallSTR", installStr)
         Registry.SetValue("HKEY_CURRENT_USER\Volatile Environment", "APPDATA", appData)
