@@ -26,7 +26,7 @@ Friend Module Harness
 
     ''' <summary>
     ''' Runs the action on the UI thread, after the stand-ins' values, empty settings with their
-    ''' defaults and an empty per-user folder are in place.
+    ''' defaults (prompts off) and an empty per-user folder are in place.
     ''' </summary>
     Friend Sub RunFresh(ByVal action As Action)
         Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "CoreSTR", OutputFolder)
@@ -34,6 +34,9 @@ Friend Module Harness
         Registry.SetValue("HKEY_CURRENT_USER\Volatile Environment", "APPDATA", AppDataFolder)
         Registry.CurrentUser.DeleteSubKeyTree("Software\Pelronor\Wallpaper Switcher", False)
         Registry.CurrentUser.DeleteSubKeyTree("Control Panel", False)
+        ' No prompts and no switch on select, also after the program reloads its settings.
+        Registry.SetValue(SettingsKey & "\Config", "WallpaperPrompts", 0, RegistryValueKind.DWord)
+        Registry.SetValue(SettingsKey & "\Config", "SwitchOnSelect", 0, RegistryValueKind.DWord)
         If Directory.Exists(AppDataFolder) Then Directory.Delete(AppDataFolder, True)
         Directory.CreateDirectory(AppDataFolder)
         Directory.CreateDirectory(PicturesFolder)
@@ -42,8 +45,6 @@ Friend Module Harness
         AnsweredDialogs.Clear()
         RunOnUi(Sub()
                     Startup.LoadRegistrySettings()
-                    Startup.ConfigWallpaperPrompts = False
-                    Startup.ConfigSwitchOnSelect = False
                     action()
                 End Sub)
     End Sub

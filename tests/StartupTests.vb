@@ -1,8 +1,9 @@
 Imports WallpaperSwitcher.WS
 
 ''' <summary>
-''' The start and the rules it rests on: defaults, the favourites' repair, window state and the
-''' component check.
+''' The start and the rules it rests on: defaults, the favourites' repair, window state, the
+''' component check, the theme, benchmark and group modes, the Launcher's menu items, what leaving
+''' saves and the InternetWallpaper watcher.
 ''' </summary>
 Public Class StartupTests
 
@@ -89,6 +90,116 @@ Public Class StartupTests
                      Assert.True(Startup.IsCompAvailable(Startup.WSComponentList.Launcher))
                      Assert.True(Startup.IsCompAvailable(Startup.WSComponentList.EFH))
                      Assert.False(Startup.IsCompAvailable(Path.Combine(OutputFolder, "Missing.dll"), 1))
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub LoadGuiSettings_GivesClassicTitlesAndChange_OnlyWithRetro()
+        RunFresh(Sub()
+                     Dim form As Switcher = ShownSwitcher()
+                     Registry.SetValue(SettingsKey & "\Config", "Retro", 1, RegistryValueKind.DWord)
+                     Assert.True(CallHidden(form, "LoadGuiSettings"))
+                     Assert.Equal("Wallpaper Switcher", form.Text)
+                     Assert.Equal("Change", form.SwitchButton.Text)
+
+                     Registry.SetValue(SettingsKey & "\Config", "Retro", 0, RegistryValueKind.DWord)
+                     Assert.True(CallHidden(form, "LoadGuiSettings"))
+                     Assert.Equal("WS " & Application.ProductVersion.Substring(0, 3), form.Text)
+                     Assert.Equal("Switch", form.SwitchButton.Text)
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub BenchmarkMode_AppendsATimedLinePerSwitch_ToTheResultsOnTheDesktop()
+        RunFresh(Sub()
+                     Dim desktop As String = Environment.GetFolderPath(Environment.SpecialFolder.Desktop)
+                     Dim results As String = Path.Combine(desktop, "Wallpaper Switcher Benchmark Results.txt")
+                     Directory.CreateDirectory(desktop)
+                     File.Delete(results)
+                     ShownSwitcher()
+                     Startup.ArgsBenchTest = True
+                     Try
+                         Startup.SwitchImage()
+                         Startup.SwitchImage()
+                     Finally
+                         Startup.ArgsBenchTest = False
+                     End Try
+
+                     Dim lines As String() = File.ReadAllLines(results, Text.Encoding.Unicode)
+                     Assert.Equal("Wallpaper Switcher Benchmark Results", lines(0))
+                     Assert.Equal(2, lines.Count(Function(l) l.Contains(" - Time Elapsed: ") AndAlso l.EndsWith(" millisecond(s)")))
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ConfigTimer_HidesTheTrayIcon_WhileLauncherRuns_InGroupMode()
+        RunFresh(Sub()
+                     Dim context As New Startup()
+                     Using launcher As Process = Process.Start("mono", """" & Path.Combine(OutputFolder, "Launcher.exe") & """")
+                         Try
+                             Startup.Config_Timer_Tick(Nothing, EventArgs.Empty)
+                             Assert.False(Startup.WSNotification.Visible)
+
+                             Registry.SetValue(SettingsKey & "\Config", "Group", 0, RegistryValueKind.DWord)
+                             Startup.Config_Timer_Tick(Nothing, EventArgs.Empty)
+                             Assert.True(Startup.WSNotification.Visible)
+                             Registry.SetValue(SettingsKey & "\Config", "Group", 1, RegistryValueKind.DWord)
+                         Finally
+                             launcher.Kill()
+                             launcher.WaitForExit()
+                         End Try
+                     End Using
+                     Startup.WSNotification.Visible = False
+                     Startup.Config_Timer_Tick(Nothing, EventArgs.Empty)
+                     Assert.True(Startup.WSNotification.Visible)
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub HelpCentreAndConfiguration_OpenTheLaunchersWindows()
+        RunFresh(Sub()
+                     Dim context As New Startup()
+                     context.WS_HelpCentreMI_Click(Nothing, EventArgs.Empty)
+                     context.WS_Configuration_Click(Nothing, EventArgs.Empty)
+
+                     Dim opened As Form() = Application.OpenForms.Cast(Of Form).Where(Function(f) f.Text.StartsWith("Wallpaper Switcher - ")).ToArray()
+                     Assert.Equal(2, opened.Length)
+                     Assert.Contains(opened, Function(f) f.Text.Contains("Help Centre"))
+                     Assert.Contains(opened, Function(f) f.Text.Contains("Configuration"))
+                     For Each launched As Form In opened
+                         launched.Close()
+                     Next
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Leaving_SavesPositionSlotAndVisibility()
+        RunFresh(Sub()
+                     Dim form As Switcher = ShownSwitcher()
+                     form.Location = New Point(123, 45)
+                     form.SetWallpaperSlot("Two")
+                     Registry.SetValue(SettingsKey, "MinimizeVal", 0, RegistryValueKind.DWord)
+
+                     Startup.WS_Notification_ThreadExit()
+
+                     Assert.Equal(123, Registry.GetValue(SettingsKey, "X", Nothing))
+                     Assert.Equal(45, Registry.GetValue(SettingsKey, "Y", Nothing))
+                     Assert.Equal("Two", Registry.GetValue(SettingsKey, "WallSLC", Nothing))
+                     Assert.Equal(1, Registry.GetValue(SettingsKey, "MinimizeVal", Nothing))
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub InternetWallpaper_WrittenIntoTheUserFolder_LoadsIntoTheCurrentSlot()
+        RunFresh(Sub()
+                     ShownSwitcher()
+                     Dim context As New Startup()
+                     File.Copy(WritePicture("internet.png", 320, 200), Path.Combine(Api.Logic.AppData, "InternetWallpaper.png"))
+                     Dim clock As Stopwatch = Stopwatch.StartNew()
+                     While Registry.GetValue(SettingsKey, "WallOne", Nothing) <> "\InternetWallpaper.png" AndAlso clock.ElapsedMilliseconds < 5000
+                         Pump(100)
+                     End While
+                     Assert.Equal("\InternetWallpaper.png", Registry.GetValue(SettingsKey, "WallOne", Nothing))
                  End Sub)
     End Sub
 
