@@ -1550,8 +1550,10 @@ L0:
                             If clearPosition Then SetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Positioned", 0, RegistryValueKind.DWord)
                             ' The thumbnail is disposed and cleared before the export, so the
                             ' picture box never paints a disposed image.
-                            If CType(ThumbnailImage, PictureBox).Image IsNot Nothing Then CType(ThumbnailImage, PictureBox).Image.Dispose()
-                            CType(ThumbnailImage, PictureBox).Image = Nothing
+                            If ThumbnailImage IsNot Nothing Then
+                                If CType(ThumbnailImage, PictureBox).Image IsNot Nothing Then CType(ThumbnailImage, PictureBox).Image.Dispose()
+                                CType(ThumbnailImage, PictureBox).Image = Nothing
+                            End If
 
                             If Not Regex.IsMatch(imageLocation, ".bmp$", RegexOptions.IgnoreCase) Then
                                 ' A failed export is raised as IOException, which reselects the
@@ -1564,7 +1566,9 @@ L0:
                                 ' called with deleteJpg True; GetWallpaperLocation returns such a
                                 ' source directly.
                                 If Not IsWallpaperPositioned() Then
-                                    If CType(ThumbnailImage, PictureBox).Image IsNot Nothing Then CType(ThumbnailImage, PictureBox).Image.Dispose()
+                                    If ThumbnailImage IsNot Nothing Then
+                                        If CType(ThumbnailImage, PictureBox).Image IsNot Nothing Then CType(ThumbnailImage, PictureBox).Image.Dispose()
+                                    End If
                                     WSDeleteCurrentWall(CurrentWallaperSlot, True)
                                 End If
                             End If
@@ -1588,7 +1592,7 @@ L0:
                         CreateThumbnailBytes(imageLocation)
 
                         Thread.CurrentThread.Priority = ThreadPriority.Highest
-                        CType(ThumbnailImage, PictureBox).Image = WS.Wallpaper_Switcher.GetImageFromBytes(CType(GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Thumb", Nothing), Byte()))
+                        If ThumbnailImage IsNot Nothing Then CType(ThumbnailImage, PictureBox).Image = WS.Wallpaper_Switcher.GetImageFromBytes(CType(GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Thumb", Nothing), Byte()))
                         Thread.CurrentThread.Priority = ThreadPriority.Normal
 
                         IsFavorite()

@@ -190,16 +190,23 @@ Public Class StartupTests
     End Sub
 
     <Fact>
-    Public Sub InternetWallpaper_WrittenIntoTheUserFolder_LoadsIntoTheCurrentSlot()
+    Public Sub InternetWallpaper_WrittenIntoTheUserFolder_LoadsIntoTheCurrentSlot_BeforeTheWindowEverLoaded()
         RunFresh(Sub()
-                     ShownSwitcher()
                      Dim context As New Startup()
-                     File.Copy(WritePicture("internet.png", 320, 200), Path.Combine(Api.Logic.AppData, "InternetWallpaper.png"))
-                     Dim clock As Stopwatch = Stopwatch.StartNew()
-                     While Registry.GetValue(SettingsKey, "WallOne", Nothing) <> "\InternetWallpaper.png" AndAlso clock.ElapsedMilliseconds < 5000
-                         Pump(100)
-                     End While
-                     Assert.Equal("\InternetWallpaper.png", Registry.GetValue(SettingsKey, "WallOne", Nothing))
+                     ' As after a hidden start: the window's thumbnail box was never made.
+                     Dim thumbnail As Object = Switcher.ThumbnailImage
+                     Switcher.ThumbnailImage = Nothing
+                     Try
+                         File.Copy(WritePicture("internet.png", 320, 200), Path.Combine(Api.Logic.AppData, "InternetWallpaper.png"))
+                         Dim clock As Stopwatch = Stopwatch.StartNew()
+                         While Registry.GetValue(SettingsKey, "WallOne", Nothing) <> "\InternetWallpaper.png" AndAlso clock.ElapsedMilliseconds < 5000
+                             Pump(100)
+                         End While
+                         Assert.Equal("\InternetWallpaper.png", Registry.GetValue(SettingsKey, "WallOne", Nothing))
+                         Assert.True(File.Exists(Startup.WSAppData & "Current_WallOne.bmp"))
+                     Finally
+                         Switcher.ThumbnailImage = thumbnail
+                     End Try
                  End Sub)
     End Sub
 
