@@ -50,19 +50,28 @@ Friend Module Harness
     End Sub
 
     Private Sub RunOnUi(ByVal action As Action)
+        Dim failure As ExceptionDispatchInfo = Nothing
         If uiControl Is Nothing Then
             Dim ready As New ManualResetEventSlim()
+            ' A UI thread that can't open the display reports it here, instead of leaving the wait.
             Dim ui As New Thread(Sub()
-                                     uiControl = New Control()
-                                     uiControl.CreateControl()
-                                     ready.Set()
+                                     Try
+                                         Dim control As New Control()
+                                         control.CreateControl()
+                                         uiControl = control
+                                     Catch ex As Exception
+                                         failure = ExceptionDispatchInfo.Capture(ex)
+                                         Return
+                                     Finally
+                                         ready.Set()
+                                     End Try
                                      Application.Run()
                                  End Sub) With {.IsBackground = True}
             ui.SetApartmentState(ApartmentState.STA)
             ui.Start()
             ready.Wait()
+            If failure IsNot Nothing Then failure.Throw()
         End If
-        Dim failure As ExceptionDispatchInfo = Nothing
         uiControl.Invoke(Sub()
                              Try
                                  action()
