@@ -197,9 +197,13 @@ Public Class StartupTests
                      Dim thumbnail As Object = Switcher.ThumbnailImage
                      Switcher.ThumbnailImage = Nothing
                      Try
-                         File.Copy(WritePicture("internet.png", 320, 200), Path.Combine(Api.Logic.AppData, "InternetWallpaper.png"))
+                         ' One write raises Changed once; a copy raises it several times at once, and
+                         ' the loads left running would show their messages in later tests.
+                         Dim defaultThumbnail As Byte() = Registry.GetValue(SettingsKey, "WallOne_Thumb", Nothing)
+                         File.WriteAllBytes(Path.Combine(Api.Logic.AppData, "InternetWallpaper.png"), File.ReadAllBytes(WritePicture("internet.png", 320, 200)))
                          Dim clock As Stopwatch = Stopwatch.StartNew()
-                         While Registry.GetValue(SettingsKey, "WallOne", Nothing) <> "\InternetWallpaper.png" AndAlso clock.ElapsedMilliseconds < 5000
+                         ' The stored thumbnail comes last, after the path and the bitmap copy.
+                         While CType(Registry.GetValue(SettingsKey, "WallOne_Thumb", Nothing), Byte()).SequenceEqual(defaultThumbnail) AndAlso clock.ElapsedMilliseconds < 5000
                              Pump(100)
                          End While
                          Assert.Equal("\InternetWallpaper.png", Registry.GetValue(SettingsKey, "WallOne", Nothing))
