@@ -20,7 +20,10 @@ Public Class LocationTests
                      Dim folder As String = Environment.GetFolderPath(Environment.SpecialFolder.Desktop)
                      Directory.CreateDirectory(folder)
                      Using dialog As New WSFavoriteLocations("Favorite Locations", "Wallpaper", LocationsKey, "wallpaper")
-                         Answer("OK", Sub() dialog.AddFavoriteLocation())
+                         Dim added As Boolean = False
+                         Answer("OK", Sub() added = dialog.AddFavoriteLocation())
+
+                         Assert.True(added)
 
                          Assert.Equal(Path.GetFileName(folder) & "|" & folder, Registry.GetValue("HKEY_CURRENT_USER\" & LocationsKey, "wallpaper_location000", Nothing))
                          Dim item As ListViewItem = dialog.Controls.OfType(Of ListView).Single().Items.Cast(Of ListViewItem).Single()
@@ -37,7 +40,7 @@ Public Class LocationTests
                      WriteLocations("wallpaper_location000", "a|/a", "wallpaper_location07", "b|/b",
                                     "wallpaper_location002", "c|/c|DISABLED", "other_location001", "d|/d")
                      Dim list As New ListView()
-                     Locations.LoadFavoriteLocations(list, LocationsKey, "wallpaper")
+                     Assert.True(Locations.LoadFavoriteLocations(list, LocationsKey, "wallpaper"))
 
                      Dim items As ListViewItem() = list.Items.Cast(Of ListViewItem).OrderBy(Function(i) i.Text).ToArray()
                      Assert.Equal({"a", "c"}, items.Select(Function(i) i.Text))
@@ -48,6 +51,14 @@ Public Class LocationTests
 
                      Assert.Equal({"/a"}, Locations.GetFavoriteLocations(LocationsKey, "wallpaper"))
                      Assert.Equal({"/a", "/c"}, Locations.GetFavoriteLocations(LocationsKey, "wallpaper", True))
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub GetFavoriteLocations_KeepsEveryLocationOfTheSameName()
+        RunFresh(Sub()
+                     WriteLocations("wallpaper_location000", "walls|/b/walls", "wallpaper_location001", "art|/art", "wallpaper_location002", "walls|/a/walls")
+                     Assert.Equal({"/art", "/b/walls", "/a/walls"}, Locations.GetFavoriteLocations(LocationsKey, "wallpaper"))
                  End Sub)
     End Sub
 

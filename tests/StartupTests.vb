@@ -94,6 +94,16 @@ Public Class StartupTests
     End Sub
 
     <Fact>
+    Public Sub Cypher_IsFound_WhenCoreSTRHasNoTrailingSeparator()
+        RunFresh(Sub()
+                     Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "CoreSTR", OutputFolder.TrimEnd(Path.DirectorySeparatorChar))
+                     Using picture As New Bitmap(2, 2)
+                         Assert.NotNull(Wallpaper_Switcher.Cypher_BytesfromImage(picture))
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
     Public Sub LoadGuiSettings_GivesClassicTitlesAndChange_OnlyWithRetro()
         RunFresh(Sub()
                      Dim form As Switcher = ShownSwitcher()
@@ -193,7 +203,9 @@ Public Class StartupTests
     Public Sub InternetWallpaper_WrittenIntoTheUserFolder_LoadsIntoTheCurrentSlot_BeforeTheWindowEverLoaded()
         RunFresh(Sub()
                      Dim context As New Startup()
-                     ' As after a hidden start: the window's thumbnail box was never made.
+                     ' As after a hidden start: the window is on the stored slot and its thumbnail
+                     ' box was never made.
+                     Window.CurrentWallaperSlot = "One"
                      Dim thumbnail As Object = Switcher.ThumbnailImage
                      Switcher.ThumbnailImage = Nothing
                      Try
@@ -208,6 +220,8 @@ Public Class StartupTests
                          End While
                          Assert.Equal("\InternetWallpaper.png", Registry.GetValue(SettingsKey, "WallOne", Nothing))
                          Assert.True(File.Exists(Startup.WSAppData & "Current_WallOne.bmp"))
+                         ' Loaded by the window itself, on its own thread.
+                         Assert.Equal(Startup.WSAppData & "Current_WallOne.bmp", Window.WallpaperLocationString)
                      Finally
                          Switcher.ThumbnailImage = thumbnail
                      End Try

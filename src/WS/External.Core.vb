@@ -76,9 +76,7 @@ L0:
         If Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "CoreSTR", Nothing) = Nothing Then
             CypherPath = "C:\Program Files\Pelronor\Launcher\Cypher.dll"
         Else
-            ' Unlike the other routines, no separator is added here, so the stored CoreSTR value
-            ' has to end with one for this path to resolve.
-            CypherPath = Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "CoreSTR", Nothing) & "Cypher.dll"
+            CypherPath = Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "CoreSTR", Nothing) & "\Cypher.dll"
         End If
         CypherASS = Assembly.LoadFrom(CypherPath)
 

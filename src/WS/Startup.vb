@@ -107,10 +107,12 @@ Friend Class Startup
         Call Visibility(1)
 
         ' This fires only on last-write changes to files matching "InternetWallpaper.*" in that
-        ' folder.
+        ' folder. Changed is raised on a thread-pool thread, so the load is posted to this thread,
+        ' whose Switcher is the window.
         InternetWallpaperWatch.EnableRaisingEvents = True
         InternetWallpaperWatch.NotifyFilter = IO.NotifyFilters.LastWrite
-        AddHandler InternetWallpaperWatch.Changed, AddressOf InternetWallpaperReload
+        Dim uiThread As New WindowsFormsSynchronizationContext()
+        AddHandler InternetWallpaperWatch.Changed, Sub(sender, e) uiThread.Post(Sub() InternetWallpaperReload(sender, e), Nothing)
 
         ' The start-up switch runs last, after the settings and the window state are in place. The
         ' tray icon is passed as sender so that the slot is toggled, the same as for a real tray
@@ -663,12 +665,13 @@ Friend Class Startup
     Protected Friend Sub CriticalComponentSearch()
         Dim WSFatalCR As Boolean = False
 
+        ' Without the key itself the default path is used, whose components are then missing.
         If CoreSTR Is Nothing Then
-            CoreSTR = Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "CoreSTR", "C:\Program Files\Pelronor\Launcher\").ToString
+            CoreSTR = If(Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "CoreSTR", Nothing), "C:\Program Files\Pelronor\Launcher\").ToString
         End If
 
         If InstallSTR Is Nothing Then
-            InstallSTR = Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "InstallSTR", "C:\Program Files\Pelronor\").ToString
+            InstallSTR = If(Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "InstallSTR", Nothing), "C:\Program Files\Pelronor\").ToString
         End If
 
         Try
@@ -802,7 +805,7 @@ Friend Class Startup
 
     '---------------END CRITICAL COMPONENT SEARCH    ---------------
 
-    Protected Friend Shared Sub CypherCreateObject(ByVal CypherObj As Object, ByVal CypherGetTypeSTR As String, ByVal CypherMember As String, ByVal CypherInvoke As System.Reflection.BindingFlags, ByVal CypherArgs() As Object)
+    Protected Friend Shared Sub CypherCreateObject(ByRef CypherObj As Object, ByVal CypherGetTypeSTR As String, ByVal CypherMember As String, ByVal CypherInvoke As System.Reflection.BindingFlags, ByVal CypherArgs() As Object)
         Try
             ' Load and invoke errors are only written to the console.
             Dim CypherAssembly As [Assembly] = [Assembly].LoadFrom(CoreSTR + "\Cypher.dll")
@@ -940,7 +943,7 @@ Friend Class Startup
 
     Friend Shared ReadOnly Property GetConfigSetWallpaperSlot As Integer
         Get
-            Registry.CurrentUser.CreateSubKey(HkcuConfigRegSTR)
+            Registry.CurrentUser.CreateSubKey(HkcuConfigRegSTR).Close()
             ' This reads SetWallpaperSlot from the root settings key, not the Config key created
             ' above. It returns 0 when the value is absent.
             Return Registry.GetValue(RegSTR, "SetWallpaperSlot", 0)
@@ -1301,9 +1304,6 @@ Friend Class Startup
     '---------------BEGIN WS HARDWARE EVENTS---------------
 
     Private Shared Sub InternetWallpaperReload(sender As Object, e As FileSystemEventArgs)
-        ' Changed is raised on a thread-pool thread. The cross-thread check is therefore switched
-        ' off, for every control in the process, before the form is touched.
-        Control.CheckForIllegalCrossThreadCalls = False
         Switcher.BrowseWallpaper(e.FullPath, True, False, Switcher.OverrideImmediateSwitch.DONT_OVERRIDE)
     End Sub
 End Class

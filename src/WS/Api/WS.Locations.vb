@@ -24,9 +24,10 @@ Namespace WS.Api
                                                      registryKeyName As String, _
                                                      prefix As String) As Boolean
             ' A missing key makes OpenSubKey return Nothing, so GetValueNames throws; that is
-            ' swallowed here.
+            ' swallowed here and False is returned.
+            Dim k As RegistryKey = Nothing
             Try
-                Dim k As RegistryKey = Registry.CurrentUser.OpenSubKey(registryKeyName, False)
+                k = Registry.CurrentUser.OpenSubKey(registryKeyName, False)
                 Dim keyPrefix = prefix & "_location"
 
                 If listView IsNot Nothing Then
@@ -72,9 +73,11 @@ Namespace WS.Api
                         End If
                     End If
                 Next
-                k.Close()
+                Return True
             Catch ex As Exception
 
+            Finally
+                If k IsNot Nothing Then k.Close()
             End Try
             Return False
         End Function
@@ -202,12 +205,13 @@ Namespace WS.Api
 
         ''' <summary>
         ''' Returns field1 of each matching value, ordered by field0 under the default string
-        ''' comparer. Pass disabled = True to include disabled entries.
+        ''' comparer; entries with the same field0 are all kept. Pass disabled = True to include
+        ''' disabled entries.
         ''' </summary>
         Public Shared Function GetFavoriteLocations(subKey As String, _
                                                     prefix As String, _
                                                     Optional disabled As Boolean = False) As String()
-            Dim locationDictionary As New SortedDictionary(Of String, String)
+            Dim locationList As New List(Of String())
             Dim k As RegistryKey = Registry.CurrentUser.OpenSubKey(subKey, False)
             Dim nextKeyName As String = prefix & "_location"
 
@@ -221,15 +225,14 @@ Namespace WS.Api
                         If Not disabled AndAlso split.Length = FavoriteNoTotalWidth AndAlso split(2).ToLower = "disabled" Then
                             Continue For
                         End If
-                        ' A repeated field0 makes Add throw ArgumentException. So does a missing
-                        ' key, through k. Neither is caught in this method.
-                        locationDictionary.Add(split(0), split(1))
+                        ' A missing key throws through k, which is not caught in this method.
+                        locationList.Add(split)
                     End If
                 End If
             Next
             k.Close()
 
-            Return CType(locationDictionary.Values.ToArray, String())
+            Return locationList.OrderBy(Function(location) location(0)).Select(Function(location) location(1)).ToArray
         End Function
 
     End Class
