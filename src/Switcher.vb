@@ -712,7 +712,7 @@ L0:
         Try
             ' As in BrowseWallpaper, for GDI+ under Mono.
             fileLocation = fileLocation.Replace("\"c, Path.DirectorySeparatorChar)
-            Using sourceImage As New Bitmap(Bitmap.FromFile(fileLocation))
+            Using fileImage As Image = Bitmap.FromFile(fileLocation), sourceImage As New Bitmap(fileImage)
                 Dim newThumbnail As New Bitmap(115, 65)
                 Using grp As Graphics = Graphics.FromImage(newThumbnail)
                     grp.DrawImage(sourceImage, 0, 0, CInt(newThumbnail.Width + 1), newThumbnail.Height + 1)
@@ -756,7 +756,7 @@ L0:
         Try
             ' As in BrowseWallpaper, for GDI+ under Mono.
             ImageLocation = ImageLocation.Replace("\"c, Path.DirectorySeparatorChar)
-            Using baseImage As New Bitmap(Bitmap.FromFile(ImageLocation))
+            Using sourceImage As Image = Bitmap.FromFile(ImageLocation), baseImage As New Bitmap(sourceImage)
                 Using exportImage As Bitmap = New Bitmap(CType(baseImage.Width, Integer), CType(baseImage.Height, Integer))
                     Using grp As Graphics = Graphics.FromImage(exportImage)
                         grp.DrawImage(baseImage, 0, 0, CType(exportImage.Width, Integer), CType(exportImage.Height, Integer))
@@ -976,6 +976,7 @@ L0:
                         .SetValue("Fav" & currentIndex & "_Thumb", CType(GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Thumb", Nothing), Byte()), RegistryValueKind.Binary)
                         .SetValue("Fav" & currentIndex & "_Positioned", 0, RegistryValueKind.DWord)
                     End If
+                    .Close()
                 End With
             End If
 
@@ -1007,7 +1008,7 @@ L0:
                 If File.Exists(deleteTargetFilePath) Then
                     While File.Exists(deleteTargetFilePath)
                         File.Delete(deleteTargetFilePath)
-                        Select Case waitTime
+                        Select Case tries
                             Case 0
                                 waitTime = 1500
                             Case 1
@@ -1019,13 +1020,13 @@ L0:
                                 Exit While
                         End Select
                         If File.Exists(deleteTargetFilePath) Then
-                            waitTime += 1
+                            tries += 1
                             Threading.Thread.Sleep(waitTime)
                         End If
                     End While
                     Console.WriteLine("Position Fav Delete Tries: " & CStr(tries))
                 End If
-
+                .Close()
             End With
         Catch ex As Exception
             Console.WriteLine(ex.ToString)
@@ -1441,7 +1442,7 @@ L0:
                     If WS.Wallpaper_Switcher.PresetMode_Text("The selected wallpaper's dimensions are less than that " & vbCrLf & "of your screen. Would you like to keep your selection?", Wallpaper_Switcher.PresetDialogFlags.OkCancel, Nothing) = DialogResult.OK Then
                         hasUserApprovedLowerDimensions = True
                     Else
-                        Return SetWallpaper(wallpaperSlot, imageLocation, supressDialogs, favoriteLocation, OverrideImmediateSwitch.DONT_OVERRIDE)
+                        Return False
                     End If
                 Else
                     hasUserApprovedLowerDimensions = True
@@ -1707,14 +1708,14 @@ L0:
             Try
                 Dim vacantWallpaperBytes As [Byte]() = New Byte(-1) {}
                 ' An empty byte array is the marker ClearWallpaperSlot writes for a vacant slot.
-                If vacantWallpaperBytes.SequenceEqual(CType(GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Thumb", Nothing), Byte())) Then
+                If GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Thumb", Nothing) IsNot Nothing AndAlso vacantWallpaperBytes.SequenceEqual(CType(GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Thumb", Nothing), Byte())) Then
                     CType(ThumbnailImage, PictureBox).Image = My.Resources.VacantWallpaperSlot002
                     Exit Try
                 ElseIf GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Thumb", Nothing) IsNot Nothing Then
                     CType(ThumbnailImage, PictureBox).Image = WS.Wallpaper_Switcher.GetImageFromBytes(CType(GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Thumb", Nothing), Byte()))
                 Else
                     ' A slot with a path but no thumbnail gets its export and thumbnail rebuilt,
-                    ' then is reselected to show them.
+                    ' then is reselected to show them once the thumbnail is stored.
                     If GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot, Nothing) <> Nothing AndAlso GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Dir", Nothing) <> Nothing Then
                         Dim dirValue, wallValue As String
                         dirValue = GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Dir", Nothing).ToString
@@ -1727,8 +1728,7 @@ L0:
                         Dim imageLocation As String = Path.Combine(dirValue, wallValue)
 
                         ExportWallpaper(imageLocation)
-                        CreateThumbnailBytes(imageLocation)
-                        SetWallpaperSlot(CurrentWallaperSlot)
+                        If CreateThumbnailBytes(imageLocation) Then SetWallpaperSlot(CurrentWallaperSlot)
                     Else
                         CType(ThumbnailImage, PictureBox).Image = My.Resources.VacantWallpaperSlot002
                     End If
@@ -1828,6 +1828,7 @@ L0:
                 temp.positionBalloon.BalloonStartPosition = BalloonPopup.BalloonStartPositionStates.CenterCallingControl
             End If
         End If
+        Thread.CurrentThread.Priority = ThreadPriority.Normal
     End Sub
 
     Private Sub ClearWallpaperSlot()
@@ -1863,17 +1864,20 @@ L0:
                 WSDeleteCurrentWall(CurrentWallaperSlot, True)
 
                 'Edit the Desktop Registry Settings if needed;
-                Dim regKey As Microsoft.Win32.RegistryKey = Registry.CurrentUser.OpenSubKey("Control Panel\Desktop", True)
-                ' The desktop's Wallpaper value is always emptied. TranscodedImageCache is emptied
-                ' only when it already exists, so no new value is created. If the Desktop key is
-                ' missing, regKey is Nothing and the handler skips the rest of this method.
-                With regKey
-                    If Not IsNothing(.GetValue("TranscodedImageCache", Nothing)) Then
-                        .SetValue("TranscodedImageCache", New Byte() {}, Microsoft.Win32.RegistryValueKind.Binary)
-                    End If
-                    .SetValue("Wallpaper", "", RegistryValueKind.String)
-                End With
-                regKey.Close()
+                If ClearCurWall Then
+                    Dim regKey As Microsoft.Win32.RegistryKey = Registry.CurrentUser.OpenSubKey("Control Panel\Desktop", True)
+                    ' The desktop's Wallpaper value is emptied when it was this slot's wallpaper.
+                    ' TranscodedImageCache is emptied only when it already exists, so no new value
+                    ' is created. If the Desktop key is missing, regKey is Nothing and the handler
+                    ' skips the rest of this method.
+                    With regKey
+                        If Not IsNothing(.GetValue("TranscodedImageCache", Nothing)) Then
+                            .SetValue("TranscodedImageCache", New Byte() {}, Microsoft.Win32.RegistryValueKind.Binary)
+                        End If
+                        .SetValue("Wallpaper", "", RegistryValueKind.String)
+                    End With
+                    regKey.Close()
+                End If
 
                 SetWallpaper(-1, "", True, Nothing)
                 WallpaperLocationString = Nothing
@@ -1916,6 +1920,7 @@ L0:
                     Catch ex As Exception
                     End Try
 
+                    If Not File.Exists(currentWallFileLocation) Then Exit While
                     ' Waits 500, 1000, 1500 and 2000 ms between attempts, about 5 seconds in all
                     ' on the calling thread, and gives up on the fifth failure.
                     Select Case i
@@ -1930,7 +1935,6 @@ L0:
                         Case 4
                             Return False
                     End Select
-                    If Not File.Exists(currentWallFileLocation) Then Exit While
                     i += 1
                     Thread.Sleep(waitTime)
                 End While

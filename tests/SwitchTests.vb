@@ -2,7 +2,7 @@ Imports WallpaperSwitcher.WS
 
 ''' <summary>
 ''' Switching and what leads to it: the tray icon's double click, the style buttons, a file drop,
-''' the slot's desktop colour, vacating a slot and the WM_COPYDATA commands.
+''' the slot's desktop colour, selecting and vacating a slot and the WM_COPYDATA commands.
 ''' </summary>
 Public Class SwitchTests
 
@@ -80,6 +80,32 @@ Public Class SwitchTests
                      Assert.Equal(1, Registry.GetValue(SettingsKey, "WallOne_Style", Nothing))
                      Assert.Empty(CType(Registry.GetValue(SettingsKey, "WallOne_Thumb", Nothing), Byte()))
                      Assert.Equal("", Registry.GetValue(DesktopKey, "Wallpaper", Nothing))
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ClearWallpaperSlot_LeavesAnotherDesktopWallpaper()
+        RunFresh(Sub()
+                     Dim form As Switcher = LoadIntoSlotOne("kept.png")
+                     Registry.SetValue(DesktopKey, "Wallpaper", "/elsewhere.bmp")
+
+                     form.ClearWallpaperSlot("One")
+
+                     Assert.Equal("", Registry.GetValue(SettingsKey, "WallOne", Nothing))
+                     Assert.Equal("/elsewhere.bmp", Registry.GetValue(DesktopKey, "Wallpaper", Nothing))
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SetWallpaperSlot_RebuildsAMissingThumbnail()
+        RunFresh(Sub()
+                     Dim form As Switcher = LoadIntoSlotOne("unseen.png")
+                     Registry.CurrentUser.OpenSubKey("Software\Pelronor\Wallpaper Switcher", True).DeleteValue("WallOne_Thumb")
+
+                     form.SetWallpaperSlot("One")
+
+                     Assert.NotNull(Registry.GetValue(SettingsKey, "WallOne_Thumb", Nothing))
+                     Assert.NotNull(Switcher.ThumbnailImage.Image)
                  End Sub)
     End Sub
 
