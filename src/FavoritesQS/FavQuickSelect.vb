@@ -628,12 +628,14 @@ Public Class FavQuickSelect
                             End If
                         End With
                         cfgKey.Close()
+                        favKey.Close()
                         If WS.Startup.ConfigFavoriteSwitch Then WS.Startup.SwitchImage()
                         ' True is returned only when both path values exist and BrowseWallpaper
                         ' accepted the file; every other path falls through to False.
                         Return True
                     End If
                 End If
+                .Close()
             End With
         Catch ax As Exception
             Console.WriteLine(ax.ToString)
