@@ -786,8 +786,9 @@ L0:
     End Function
     ''' <summary>
     ''' With useRegistry True, returns the stored source path. Otherwise returns a BMP path: the
-    ''' source itself when it is a .bmp, or else the exported copy, which is only created if it does
-    ''' not exist yet. Returns "" for an empty slot or on any error.
+    ''' source itself when it is a .bmp that is not positioned, or else the exported or positioned
+    ''' copy, which is only created if it does not exist yet. Returns "" for an empty slot or on any
+    ''' error.
     ''' </summary>
     Protected Friend Function GetWallpaperLocation(ByVal useRegistry As Boolean) As String
         Try
@@ -803,7 +804,7 @@ L0:
                     If useRegistry Then
                         Return returnValue
                     Else
-                        If Regex.IsMatch(fileValue, ".bmp$", RegexOptions.IgnoreCase) = False Then
+                        If Regex.IsMatch(fileValue, ".bmp$", RegexOptions.IgnoreCase) = False OrElse IsWallpaperPositioned(CurrentWallaperSlot) Then
                             ' An existing export is reused as it is; BrowseWallpaper rewrites it
                             ' when a new file is chosen.
                             If File.Exists(WSAppData & "Current_Wall" & CurrentWallaperSlot & ".bmp") = False Then

@@ -12,8 +12,8 @@ Public Class PositionTests
     ''' Loads a picture larger than the screen into slot One, opens the balloon with a middle click
     ''' on the thumbnail, drags its frame by (dx, dy) and applies. Returns the crop file.
     ''' </summary>
-    Private Shared Function PositionLargePicture(ByVal dx As Integer, ByVal dy As Integer) As String
-        Dim form As Switcher = LoadIntoSlotOne("large.png", ScreenSize.Width + 400, ScreenSize.Height + 300)
+    Private Shared Function PositionLargePicture(ByVal dx As Integer, ByVal dy As Integer, Optional ByVal name As String = "large.png") As String
+        Dim form As Switcher = LoadIntoSlotOne(name, ScreenSize.Width + 400, ScreenSize.Height + 300)
         form.Control_MouseClick(Switcher.ThumbnailImage, New MouseEventArgs(MouseButtons.Middle, 1, 0, 0, 0))
 
         Dim balloon As BalloonPopup = Application.OpenForms.OfType(Of BalloonPopup).Single()
@@ -40,6 +40,9 @@ Public Class PositionTests
                      End Using
                      Assert.True(Switcher.IsWallpaperPositioned("One"))
                      Assert.Equal(cropFile, DesktopWallpaper())
+
+                     ' A .bmp source, used as it is until positioned, gives way to its crop too.
+                     Assert.Equal(PositionLargePicture(0, 0, "large.bmp"), DesktopWallpaper())
                  End Sub)
     End Sub
 
