@@ -13,11 +13,17 @@ Public Class SwitchTests
         RunFresh(Sub()
                      Dim form As Switcher = LoadIntoSlotOne("tray.png")
                      form.SetWallpaperSlot("Two")
+                     Startup.WSShowMI.Text = "Hide"
+                     Startup.Visibility(2)
 
                      CallHidden(GetType(Startup), "WSNotify_ClickHandler", Startup.WSNotification, New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0))
 
                      Assert.Equal("One", Registry.GetValue(SettingsKey, "WallSLC", Nothing))
                      Assert.Equal(Startup.WSAppData & "Current_WallOne.bmp", DesktopWallpaper())
+                     ' Shown again, the window shows the slot it switched to while hidden.
+                     Startup.Visibility(2)
+                     Dim stored As Bitmap = Wallpaper_Switcher.GetImageFromBytes(Registry.GetValue(SettingsKey, "WallOne_Thumb", Nothing))
+                     Assert.Equal(stored.GetPixel(60, 30), CType(Switcher.ThumbnailImage.Image, Bitmap).GetPixel(60, 30))
                  End Sub)
     End Sub
 

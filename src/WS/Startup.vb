@@ -162,10 +162,12 @@ Friend Class Startup
 
             ' The menu text is both the label and the state. "Show" means the window is currently
             ' hidden, and the text is flipped after each change. Mode 1 sets the start state. Mode
-            ' 2 toggles. Any other mode does nothing.
+            ' 2 toggles. Any other mode does nothing. A shown window shows the current slot, which
+            ' a switch from the tray may have changed while it was hidden.
             With WSShowMI
                 If .Text = "Show" Then
                     Switcher.Visible = True
+                    Switcher.SetWallpaperSlot(Switcher.CurrentWallaperSlot)
                     Switcher.EaseTimer.Start()
                     If ConfigRetro = True Then
                         .Text = "Minimize"
@@ -1014,17 +1016,17 @@ Friend Class Startup
         End With
         With WSPelronorOnlineFacebookMI
             ' Tag is the index into PelronorOnlineLinks that WSPelronorOnlineMI opens.
-            .Tag = 0
+            .Tag = 1
             .Text = " Facebook"
             AddHandler .Click, AddressOf WSPelronorOnlineMI
         End With
         With WSPelronorOnlineTwitterMI
-            .Tag = 1
+            .Tag = 2
             .Text = " Twitter"
             AddHandler .Click, AddressOf WSPelronorOnlineMI
         End With
         With WSPelronorOnlineEvrnetworkMI
-            .Tag = 2
+            .Tag = 0
             .Text = " The Evrnetwork"
             AddHandler .Click, AddressOf WSPelronorOnlineMI
         End With
