@@ -962,9 +962,9 @@ L0:
                     .SetValue("Fav" & currentIndex & "_Style", CInt(GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Style", 2)), RegistryValueKind.DWord)
                     .SetValue("Fav" & currentIndex & "_Solid", CStr(GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Solid", "0")), RegistryValueKind.String)
                     ' A positioned slot stores its BMP as PositionedFav<n>.bmp together with a
-                    ' thumbnail rebuilt from the source file, and nothing of this is written
-                    ' unless both files exist. An unpositioned slot copies its stored thumbnail
-                    ' bytes.
+                    ' thumbnail rebuilt from the source file, but only when both files exist.
+                    ' Otherwise, as for an unpositioned slot, its stored thumbnail bytes are copied,
+                    ' so each favourite keeps its six values.
                     If CInt(GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Positioned", 0)) = 1 Then
                         Dim favLocation As String = CStr(GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Dir", Nothing)) & CStr(GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot, Nothing))
                         Dim newFavLocation As String = GetWallpaperLocation(False)
@@ -972,6 +972,9 @@ L0:
                             SetThumbnailRegValue(favLocation, "HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher\Favorites\", "Fav" & currentIndex & "_Thumb")
                             File.Copy(newFavLocation, WSAppData & "\PositionedFav" & currentIndex & ".bmp", True)
                             .SetValue("Fav" & currentIndex & "_Positioned", 1, RegistryValueKind.DWord)
+                        Else
+                            .SetValue("Fav" & currentIndex & "_Thumb", CType(GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Thumb", Nothing), Byte()), RegistryValueKind.Binary)
+                            .SetValue("Fav" & currentIndex & "_Positioned", 0, RegistryValueKind.DWord)
                         End If
                     Else
                         .SetValue("Fav" & currentIndex & "_Thumb", CType(GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Thumb", Nothing), Byte()), RegistryValueKind.Binary)

@@ -77,6 +77,20 @@ Public Class FavouriteTests
     End Sub
 
     <Fact>
+    Public Sub AddFavorite_OfAPositionedSlotWhoseSourceIsGone_StillWritesAllSixValues()
+        RunFresh(Sub()
+                     Dim form As Switcher = LoadIntoSlotOne("moved.png")
+                     Registry.SetValue(SettingsKey, "WallOne_Positioned", 1, RegistryValueKind.DWord)
+                     File.Delete(Path.Combine(PicturesFolder, "moved.png"))
+
+                     form.SetFavorite(Switcher.WallpaperFavorite, EventArgs.Empty)
+
+                     Assert.Equal(6, FavouriteValues().Count)
+                     Assert.Equal(0, FavouriteValues()("Fav1_Positioned"))
+                 End Sub)
+    End Sub
+
+    <Fact>
     Public Sub AddFavorite_TakesTheFirstFreeNumber_AndRefusesASixteenth()
         RunFresh(Sub()
                      WriteFavourites(1, 2, 4)
