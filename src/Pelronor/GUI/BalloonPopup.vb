@@ -550,8 +550,8 @@ Namespace Pelronor.GUI
 
                 'Move Form Properly
                 Me.Location = New Point( _
-                    Me.PointToScreen(balloonOwner.Location).X - difCenteredX, _
-                    Me.PointToScreen(balloonOwner.Location).Y - _
+                    balloonOwner.Parent.PointToScreen(balloonOwner.Location).X - difCenteredX, _
+                    balloonOwner.Parent.PointToScreen(balloonOwner.Location).Y - _
                         (Me.BalloonHeight - 20))
 
             Catch ex As Exception

@@ -1,0 +1,29 @@
+Imports WallpaperSwitcher.Pelronor.GUI
+
+''' <summary>
+''' Where the balloon places itself against its caller, the window's thumbnail.
+''' </summary>
+Public Class BalloonTests
+
+    ''' <summary>
+    ''' A 200 x 100 balloon shown over the window, with the thumbnail as its caller.
+    ''' </summary>
+    Private Shared Function ShownBalloon() As BalloonPopup
+        Dim balloon As New BalloonPopup With {.BalloonWidth = 200, .BalloonHeight = 100, .BalloonCaller = Switcher.ThumbnailPanel}
+        balloon.Show(ShownSwitcher())
+        Return balloon
+    End Function
+
+    <Fact>
+    Public Sub CenterBalloontoParent_CentresTheBalloonOverTheCaller()
+        RunFresh(Sub()
+                     Using balloon As BalloonPopup = ShownBalloon()
+                         Dim caller As Point = Switcher.ThumbnailPanel.PointToScreen(Point.Empty)
+                         balloon.CenterBalloontoParent(Switcher.ThumbnailPanel)
+                         Assert.InRange(balloon.Location.X + 100 - (caller.X + Switcher.ThumbnailPanel.ClientSize.Width \ 2), -1, 1)
+                         Assert.Equal(caller.Y - 80, balloon.Location.Y)
+                     End Using
+                 End Sub)
+    End Sub
+
+End Class
