@@ -26,4 +26,14 @@ Public Class BalloonTests
                  End Sub)
     End Sub
 
+    <Fact>
+    Public Sub BalloonLocation_SetToTheValueItReads_KeepsTheBalloonAtItsHeight()
+        RunFresh(Sub()
+                     Using balloon As New BalloonPopup With {.BalloonWidth = 200, .BalloonHeight = 100, .Location = New Point(300, 400)}
+                         balloon.BalloonLocation = balloon.BalloonLocation
+                         Assert.Equal(400, balloon.Location.Y)
+                     End Using
+                 End Sub)
+    End Sub
+
 End Class

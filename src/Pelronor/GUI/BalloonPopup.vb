@@ -214,7 +214,7 @@ Namespace Pelronor.GUI
 
                 'Increasting sensitivity of border detection.
                 Dim balloonLocationX As Integer = value.X - (ArrowLocationX + 18)
-                Dim balloonLocationY As Integer = value.Y + 10
+                Dim balloonLocationY As Integer = value.Y - (Me.ClientSize.Height - 8)
 
                 'Checking X-Movement. I'm adjusting the border sensitivity
                 'relative to the left and bottom (detection) padding
