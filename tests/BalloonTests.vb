@@ -36,4 +36,19 @@ Public Class BalloonTests
                  End Sub)
     End Sub
 
+    <Fact>
+    Public Sub AboveCallingControlRight_PutsTheArrowOverTheCallersRightHalf_AtTheHeightOfTheLeftOne()
+        RunFresh(Sub()
+                     Using balloon As BalloonPopup = ShownBalloon()
+                         balloon.BalloonStartPosition = BalloonPopup.BalloonStartPositionStates.AboveCallingControlLeft
+                         Dim left As Point = balloon.Location
+                         balloon.BalloonStartPosition = BalloonPopup.BalloonStartPositionStates.AboveCallingControlRight
+                         Dim caller As Rectangle = Switcher.ThumbnailPanel.RectangleToScreen(Switcher.ThumbnailPanel.ClientRectangle)
+                         ' The arrow's tip is 17 px right of ArrowLocationX in the balloon.
+                         Assert.InRange(balloon.Location.X + 17 + balloon.ArrowLocationX, caller.Left + caller.Width \ 2, caller.Right)
+                         Assert.Equal(left.Y, balloon.Location.Y)
+                     End Using
+                 End Sub)
+    End Sub
+
 End Class

@@ -173,6 +173,16 @@ Namespace Pelronor.GUI
                                     .Y - Me.ClientSize.Height + 15)
                             End With
                         End If
+                    Case 3
+                        If Not (BalloonCaller Is Nothing) Then
+                            ' Places the arrow inside the caller's right edge, where OnMouseUp
+                            ' snaps back a right overshoot, at the height of case 2.
+                            With Owner.PointToScreen(BalloonCaller.Location)
+                                Me.Location = New Point( _
+                                    .X + BalloonCaller.Width - (ArrowLocationX + 10 + 15) - bPadding.X, _
+                                    .Y - Me.ClientSize.Height + 15)
+                            End With
+                        End If
                     Case 4
                         ' BalloonCaller and BalloonWidth must be set first. This centres the
                         ' arrow, then centres the client over the caller, shifted 2 px right.
