@@ -23,7 +23,7 @@ Namespace Global.Pelronor.Common
 		''' Each filter entry is a display name followed by "|" and its patterns, with patterns
 		''' separated by ";". "All Files" comes last and matches everything.
 		''' </summary>
-		Public Const IoDialogFilter As String = "Text Documents|*.txt;*.rtf*.doc;*.docx;*.xls;*.xlsx|Image Files|*.jpg;*.bmp;*.gif;*.jpeg;*.png|Music Files|*.mp3;*.ogg;*.wma|Video Files|*.3gp;*.mpg;*.mp4;*.wmv|Executables|*.exe;*.com|Compressed Files|*.zip;*.7z;*.bz2;*.gzip;*.rar;*.tar|All Files|*"
+		Public Const IoDialogFilter As String = "Text Documents|*.txt;*.rtf;*.doc;*.docx;*.xls;*.xlsx|Image Files|*.jpg;*.bmp;*.gif;*.jpeg;*.png|Music Files|*.mp3;*.ogg;*.wma|Video Files|*.3gp;*.mpg;*.mp4;*.wmv|Executables|*.exe;*.com|Compressed Files|*.zip;*.7z;*.bz2;*.gzip;*.rar;*.tar|All Files|*"
 		''' <summary>
 		''' Private so the class cannot be instantiated; it exposes only shared members.
 		''' </summary>
