@@ -265,9 +265,9 @@ Namespace Pelronor.GUI
                 If EnableDropShadow Then
                     cp.ClassStyle = cp.ClassStyle Or popupDropShadow
                 Else
-                    ' This clears every class style inherited from the base, not only the shadow
-                    ' bit.
-                    cp.ClassStyle = 0
+                    ' This clears only the shadow bit; the base's class styles, such as double
+                    ' clicks, stay.
+                    cp.ClassStyle = cp.ClassStyle And Not popupDropShadow
                 End If
                 Return cp
             End Get
