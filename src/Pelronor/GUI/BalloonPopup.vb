@@ -286,14 +286,16 @@ Namespace Pelronor.GUI
             ' A close with Nothing (close button, Escape, deactivate) or with reason UserClosing
             ' starts the fade on the first pass. Any other reason, such as the owner or the
             ' application closing, sets fadeComplete and goes straight to the base handler,
-            ' because the timer could not run. Starting the timer does not close anything; the
-            ' Tick handler calls Close, which comes back here with fadeComplete True.
+            ' because the timer could not run. Starting the timer does not close anything, and a
+            ' UserClosing close is cancelled; the Tick handler calls Close, which comes back here
+            ' with fadeComplete True.
             Try
                 If (Not fadeComplete AndAlso Not e Is Nothing) AndAlso _
                     Not e.CloseReason = CloseReason.UserClosing Then
                     fadeComplete = True
                 End If
                 If Not fadeComplete Then
+                    If Not e Is Nothing Then e.Cancel = True
                     Me.balloonTimer.Start()
                 Else
                     'Call Base-Class OnFormClosing Event
