@@ -526,6 +526,7 @@ Namespace Pelronor.GUI
 
                 'Setting the form region to the new path
                 Me.Region = New Drawing.Region(path)
+                path.Dispose()
                 Me.Refresh()
 
             Catch ex As Exception
