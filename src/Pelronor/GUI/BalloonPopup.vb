@@ -660,9 +660,11 @@ Namespace Pelronor.GUI
         Public Sub AddEscapeHandler(ByVal bControl As Control)
             Try
                 ' On a form this sees keys from its child controls only when KeyPreview is True.
-                ' The handler is never removed, so the control keeps a reference to this balloon.
+                ' Closing the balloon removes the handler, so the control lets the balloon go.
                 AddHandler bControl.KeyUp, _
                     AddressOf BalloonControlKeyEvent
+                AddHandler Me.FormClosed, _
+                    Sub() RemoveHandler bControl.KeyUp, AddressOf BalloonControlKeyEvent
             Catch ex As Exception
                 Console.WriteLine(ex.ToString)
             End Try
