@@ -152,7 +152,7 @@ Namespace Global.Pelronor.Common
 				surroundedString = character + surroundedString
 			End If
 
-			If unconditional OrElse (Not surroundedString.EndsWith(character)) Then
+			If unconditional OrElse (Not str.EndsWith(character)) Then
 				surroundedString += character
 			End If
 
