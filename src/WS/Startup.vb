@@ -667,7 +667,7 @@ Friend Class Startup
     Protected Friend Sub CriticalComponentSearch()
         Dim WSFatalCR As Boolean = False
 
-        ' Without the key itself the default path is used, whose components are then missing.
+        ' Without the key itself GetValue returns Nothing, and the default path is used.
         If CoreSTR Is Nothing Then
             CoreSTR = If(Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "CoreSTR", Nothing), "C:\Program Files\Pelronor\Launcher\").ToString
         End If
