@@ -148,22 +148,23 @@ Namespace Pelronor.GUI
         Protected Friend Property BalloonStartPosition As BalloonStartPositionStates
             Set(ByVal value As BalloonStartPositionStates)
                 bStartPosition = value
-                ' The caller's place on screen, which cases 1 and 4 place the balloon against.
+                ' The caller's place on screen, which AboveCallingControl and CenterCallingControl
+                ' place the balloon against.
                 If Owner IsNot Nothing AndAlso BalloonCaller IsNot Nothing Then tempLocation = Owner.PointToScreen(BalloonCaller.Location)
 
                 'Set system default positions
-                If bStartPosition <> 0 Then Me.StartPosition = FormStartPosition.Manual
+                If bStartPosition <> BalloonStartPositionStates.WindowsDefaultPosition Then Me.StartPosition = FormStartPosition.Manual
 
                 Select Case bStartPosition
-                    Case 0
+                    Case BalloonStartPositionStates.WindowsDefaultPosition
                         Me.StartPosition = FormStartPosition.CenterParent
 
-                    Case 1
+                    Case BalloonStartPositionStates.AboveCallingControl
                         'Set Balloon to Default Above Calling Control
                         Me.Location = New Point(tempLocation.X - 15, _
                                                 tempLocation.Y - _
                                                 Me.ClientSize.Height + 15)
-                    Case 2
+                    Case BalloonStartPositionStates.AboveCallingControlLeft
                         If Not (BalloonCaller Is Nothing) Then
                             ' Places ArrowLocationX + BalloonPadding.X on the caller's left edge,
                             ' with the bottom 15 px of the client overlapping the caller's top.
@@ -173,17 +174,17 @@ Namespace Pelronor.GUI
                                     .Y - Me.ClientSize.Height + 15)
                             End With
                         End If
-                    Case 3
+                    Case BalloonStartPositionStates.AboveCallingControlRight
                         If Not (BalloonCaller Is Nothing) Then
                             ' Places the arrow inside the caller's right edge, where OnMouseUp
-                            ' snaps back a right overshoot, at the height of case 2.
+                            ' snaps back a right overshoot, at the height of AboveCallingControlLeft.
                             With Owner.PointToScreen(BalloonCaller.Location)
                                 Me.Location = New Point( _
                                     .X + BalloonCaller.Width - (ArrowLocationX + 10 + 15) - bPadding.X, _
                                     .Y - Me.ClientSize.Height + 15)
                             End With
                         End If
-                    Case 4
+                    Case BalloonStartPositionStates.CenterCallingControl
                         ' BalloonCaller and BalloonWidth must be set first. This centres the
                         ' arrow, then centres the client over the caller, shifted 2 px right.
                         CenterArrowLocationX()
@@ -578,7 +579,6 @@ Namespace Pelronor.GUI
                 ' BalloonCloseButton and BalloonToolTip must be assigned before this call; it does
                 ' not create them. Each call adds the mouse handlers again, so call it once.
                 Dim formClientSize As Rectangle = Me.ClientRectangle
-                Dim frmdisabled As Boolean = False
 
                 With BalloonCloseButton
 
