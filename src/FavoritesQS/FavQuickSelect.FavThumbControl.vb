@@ -33,23 +33,23 @@ Namespace FavoritesQS
             Try
                 ' Each favourite occupies six registry values. The count loads only when it
                 ' divides by six: 18 values give 3, while 20 give "3.333…", which fails TryParse.
-                If Integer.TryParse((Registry.CurrentUser.OpenSubKey("Software\Pelronor\Wallpaper Switcher\Favorites", False).GetValueNames.Count / 6).ToString, 0) Then
-                    Dim savedImageCount As Integer = CInt(Registry.CurrentUser.OpenSubKey("Software\Pelronor\Wallpaper Switcher\Favorites", False).GetValueNames.Count / 6)
+                If Integer.TryParse((Registry.CurrentUser.OpenSubKey("Software\Pelronor\Wallpaper Switcher\Favorites", False).GetValueNames.Count / FavQuickSelect.FavRegistryValueCount).ToString, 0) Then
+                    Dim savedImageCount As Integer = CInt(Registry.CurrentUser.OpenSubKey("Software\Pelronor\Wallpaper Switcher\Favorites", False).GetValueNames.Count / FavQuickSelect.FavRegistryValueCount)
 
                     Dim favList As New List(Of String)
                     If favList IsNot Nothing Then favList.Clear()
                     For Each valueName As String In Registry.CurrentUser.OpenSubKey("Software\Pelronor\Wallpaper Switcher\Favorites", False).GetValueNames
                         ' "Fav" plus one or two digits selects one name per favourite and excludes
                         ' its other values, such as _Thumb.
-                        If Text.RegularExpressions.Regex.IsMatch(valueName.ToString, "^Fav\d[\d]?$") Then
+                        If Text.RegularExpressions.Regex.IsMatch(valueName, "^Fav\d[\d]?$") Then
                             favList.Add(Text.RegularExpressions.Regex.Replace(valueName, "^Fav", ""))
                         End If
                     Next
 
                     Dim addedImageCount As Integer = -1
                     Dim stopCount As Integer = -1
-                    Dim arrCnt1 As Integer = 0
-                    Dim adjustElseIf As Integer = 4
+                    Dim nextThumbIndex As Integer = 0
+                    Dim lastSlotIndex As Integer = 4
 
                     ' addedImageCount is incremented before use, so set 1 starts at favourite 0,
                     ' set 2 at 5 and set 3 at 10.
@@ -67,11 +67,11 @@ Namespace FavoritesQS
                     If favSet = -1 Then
                         ' Clearing all fills every slot, and the loop below runs 15 times.
                         stopCount = FavThumbs.Count - 1
-                        adjustElseIf = 14
+                        lastSlotIndex = 14
                     Else
                         ' Each set fills five slots: for set 2, favourites 5 to 9.
                         stopCount = addedImageCount + 5
-                        adjustElseIf = 4
+                        lastSlotIndex = 4
                     End If
                     For i = 0 To FavThumbs.Count - 1
                         ' Slots from index 5 on are emptied, and favExpand decides whether they
@@ -103,13 +103,13 @@ Namespace FavoritesQS
                     ' A set loads only if enough favourites exist. Set 3 needs at least 11.
                     ' Otherwise CurrentSet steps back one without reloading.
                     If savedImageCount > addedImageCount + 1 OrElse addedImageCount < 0 Then
-                        For i = 0 To adjustElseIf
+                        For i = 0 To lastSlotIndex
                             If addedImageCount <> stopCount Then
                                 addedImageCount = addedImageCount + 1
                                 If addedImageCount < favList.Count Then
-                                    ' Vacant slots only follow filled ones, so arrCnt1 equals i
-                                    ' here.
-                                    Dim CurrentBox = CType(FavThumbs(arrCnt1), PictureBox)
+                                    ' Vacant slots only follow filled ones, so nextThumbIndex
+                                    ' equals i here.
+                                    Dim CurrentBox = CType(FavThumbs(nextThumbIndex), PictureBox)
                                     If CurrentBox.BackgroundImage IsNot Nothing Then
                                         CurrentBox.BackgroundImage.Dispose()
                                     End If
@@ -125,7 +125,7 @@ Namespace FavoritesQS
                                         FavThumbs(i).ShowLink = False
                                     End If
                                     CurrentBox = Nothing
-                                    arrCnt1 = arrCnt1 + 1
+                                    nextThumbIndex = nextThumbIndex + 1
                                 Else
                                     'blank thumbnail, fill boxes
                                     Dim CurrentBox = CType(FavThumbs(i), PictureBox)

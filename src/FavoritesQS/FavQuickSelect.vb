@@ -64,7 +64,7 @@ Public Class FavQuickSelect
     ''' </summary>
     Protected Friend Shared Property CurrentSet() As Integer
         Get
-            If Not (favCurrentSet = -1 Or (favCurrentSet > 0 AndAlso favCurrentSet <= 3)) Then
+            If Not (favCurrentSet = -1 Or (favCurrentSet > 0 AndAlso favCurrentSet <= FavMaxSetCapacity)) Then
                 Console.WriteLine("Had to reign in 'favCurrentSet' - " + favCurrentSet.ToString)
                 favCurrentSet = 1
             End If
@@ -72,7 +72,7 @@ Public Class FavQuickSelect
         End Get
 
         Set(ByVal Value As Integer)
-            If Value = -1 OrElse (Value > 0 AndAlso Value <= 3) Then
+            If Value = -1 OrElse (Value > 0 AndAlso Value <= FavMaxSetCapacity) Then
                 favCurrentSet = Value
             Else
                 favCurrentSet = 1
@@ -87,10 +87,10 @@ Public Class FavQuickSelect
                 ' gives the favourite count; 18 values give 3. A count that is not a multiple of 6
                 ' gives a fractional string such as "2.333...", which fails Integer.TryParse and
                 ' yields -1.
-                Dim intString As String = ((Registry.CurrentUser.OpenSubKey("Software\Pelronor\Wallpaper Switcher\Favorites".ToString, False)).GetValueNames.Count / 6).ToString
+                Dim intString As String = ((Registry.CurrentUser.OpenSubKey("Software\Pelronor\Wallpaper Switcher\Favorites", False)).GetValueNames.Count / FavRegistryValueCount).ToString
                 Dim i As Integer = 0
                 If Integer.TryParse(intString, i) Then
-                    favCount = CInt((Registry.CurrentUser.OpenSubKey("Software\Pelronor\Wallpaper Switcher\Favorites".ToString, False)).GetValueNames.Count / 6)
+                    favCount = CInt((Registry.CurrentUser.OpenSubKey("Software\Pelronor\Wallpaper Switcher\Favorites", False)).GetValueNames.Count / FavRegistryValueCount)
                 Else
                     favCount = -1
 
@@ -372,7 +372,7 @@ Public Class FavQuickSelect
                 ' The $ anchor admits only "Fav" plus one or two digits, so the suffixed values
                 ' such as "Fav3_Dir" are skipped. List order follows the order of GetValueNames,
                 ' and thumbnail indexes map through that order.
-                If Text.RegularExpressions.Regex.IsMatch(s.ToString, "^Fav\d[\d]?$") Then FavList.Add(CInt(Text.RegularExpressions.Regex.Replace(s, "^Fav", "")))
+                If Text.RegularExpressions.Regex.IsMatch(s, "^Fav\d[\d]?$") Then FavList.Add(CInt(Text.RegularExpressions.Regex.Replace(s, "^Fav", "")))
             Next
             Return True
         Catch ax As Exception
@@ -444,14 +444,14 @@ Public Class FavQuickSelect
                 ElseIf sender Is FavNavigationPrev Then
                     ' Prev acts only on sets 2 to 3 and Next only on sets 1 to 2. In expanded mode
                     ' (-1) neither changes the set, but the statistics text is still refreshed.
-                    If Not CurrentSet = -1 And CurrentSet > 1 AndAlso CurrentSet <= 3 Then
+                    If Not CurrentSet = -1 And CurrentSet > 1 AndAlso CurrentSet <= FavMaxSetCapacity Then
                         CurrentSet = CurrentSet - 1
                         FavThumbControls.LoadFavorites(CurrentSet)
 
                     End If
                     FavStatisticsLabel.Text = FavStatistics()
                 ElseIf sender Is FavNavigationNext Then
-                    If Not CurrentSet = -1 And CurrentSet > 0 AndAlso CurrentSet < 3 Then
+                    If Not CurrentSet = -1 And CurrentSet > 0 AndAlso CurrentSet < FavMaxSetCapacity Then
                         CurrentSet = CurrentSet + 1
                         FavThumbControls.LoadFavorites(CurrentSet)
                     End If
@@ -507,8 +507,8 @@ Public Class FavQuickSelect
             Select Case favCurrentSet
                 Case -1
                     pretext = "Showing All Sets"
-                Case Is <= 3
-                    pretext = "Showing Set " & CStr(favCurrentSet) & " of " & (3).ToString
+                Case Is <= FavMaxSetCapacity
+                    pretext = "Showing Set " & CStr(favCurrentSet) & " of " & FavMaxSetCapacity.ToString
             End Select
             pretext = pretext & " | "
             ' This is called only to refresh favCount; a failed read (-1) is shown as 0. A count
