@@ -885,7 +885,7 @@ L0:
 
             ' With no favourite values at all, the scan is skipped and the wallpaper is added.
             If Registry.CurrentUser.OpenSubKey("Software\Pelronor\Wallpaper Switcher\Favorites").ValueCount <> 0 Then
-                While FavoriteIndex <> 15
+                While FavoriteIndex <> FavQuickSelect.FavMaxFavoriteCapacity
                     FavoriteIndex += 1
 
                     Dim fileLocation, favLocation As String
@@ -936,19 +936,19 @@ L0:
             Dim favoriteIndex As Integer = Registry.CurrentUser.OpenSubKey("Software\Pelronor\Wallpaper Switcher\Favorites").ValueCount
             Dim currentIndex As Integer
 
-            If favoriteIndex >= 6 Then favoriteIndex = favoriteIndex / 6
+            If favoriteIndex >= FavQuickSelect.FavRegistryValueCount Then favoriteIndex = favoriteIndex / FavQuickSelect.FavRegistryValueCount
             favoriteIndex += 1
 
             currentIndex = 0
-            While currentIndex <> 16
+            While currentIndex <> FavQuickSelect.FavMaxFavoriteCapacity + 1
                 currentIndex += 1
                 ' The first test catches a missing value, the second an empty string.
                 If GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher\Favorites\", "Fav" & CStr(currentIndex), Nothing) Is Nothing Then Exit While
                 If GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher\Favorites\", "Fav" & CStr(currentIndex), Nothing) = Nothing Then Exit While
             End While
-            If currentIndex > 15 Then currentIndex = favoriteIndex
+            If currentIndex > FavQuickSelect.FavMaxFavoriteCapacity Then currentIndex = favoriteIndex
 
-            If favoriteIndex > 15 Then
+            If favoriteIndex > FavQuickSelect.FavMaxFavoriteCapacity Then
                 Return SetFavoriteFlags.LimitReached
             ElseIf GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Dir", Nothing) = Nothing Or _
              GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot, Nothing) = Nothing Then
@@ -1050,7 +1050,7 @@ L0:
 
             Dim index As Integer = 0
 
-            While index <> 15
+            While index <> FavQuickSelect.FavMaxFavoriteCapacity
                 index += 1
                 currentLocationValue = CStr(GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Dir", Nothing)) & CStr(GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot, Nothing))
                 favoriteLocationValue = CStr(GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher\Favorites\", "Fav" & CStr(index) & "_Dir", Nothing)) & CStr(GetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher\Favorites", "Fav" & CStr(index), Nothing))

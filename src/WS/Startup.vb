@@ -561,7 +561,7 @@ Friend Class Startup
                     If Int32.TryParse(FavCountStr, FavCountInt) Then
                         ' Only Fav1 to Fav15 are looked at. An entry gets the _Positioned and
                         ' _Solid defaults only when both its name value and its _Dir value exist.
-                        For FavCount = 1 To 15
+                        For FavCount = 1 To FavoritesQS.FavQuickSelect.FavMaxFavoriteCapacity
                             If Not IsNothing(.GetValue("Fav" + CStr(FavCount), Nothing)) = True AndAlso Not IsNothing(.GetValue("Fav" + CStr(FavCount) + "_Dir", Nothing)) = True Then
                                 If IsNothing(.GetValue("Fav" + CStr(FavCount) + "_Positioned", Nothing)) = True Then
                                     .SetValue("Fav" + CStr(FavCount) + "_Positioned", 0, RegistryValueKind.DWord)
@@ -578,7 +578,7 @@ Friend Class Startup
                 ' This check runs after the repair above. If the count is not a multiple of 6, the
                 ' whole Favorites key is deleted and recreated empty. For example, 12 values are
                 ' kept and 14 values ("2.33...") wipe every favourite.
-                Dim FavCheckStr As String = CStr(FavValueCount / 6)
+                Dim FavCheckStr As String = CStr(FavValueCount / FavoritesQS.FavQuickSelect.FavRegistryValueCount)
                 FavCountInt = 0
                 If Not Int32.TryParse(FavCheckStr, FavCountInt) Then
                     Registry.CurrentUser.DeleteSubKey(HkcuFavRegSTR)
