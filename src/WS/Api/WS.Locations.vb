@@ -12,7 +12,7 @@ Namespace WS.Api
         ''' <summary>
         ''' A value splits into at most three fields, and the third one marks the entry disabled.
         ''' </summary>
-        Public Const FavoriteNoTotalWidth As Integer = 3
+        Public Const FavoriteFieldCount As Integer = 3
         Public Shared ReadOnly FavoriteDelimiter() As Char = {"|"c}
         Public Shared ReadOnly EnabledColor As Color = System.Drawing.Color.Black
         Public Shared ReadOnly DisabledColor As Color = System.Drawing.Color.DimGray
@@ -48,7 +48,7 @@ Namespace WS.Api
                         If Not regValue.IsLogicallyEmpty Then
                             ' The count of 3 keeps any further '|' inside the third field:
                             ' "a|b|c|d" gives "a", "b", "c|d".
-                            split = regValue.Split(New Char() {"|"c}, FavoriteNoTotalWidth)
+                            split = regValue.Split(FavoriteDelimiter, FavoriteFieldCount)
 
                             ' Values with a single field are skipped.
                             If split.Count >= 2 Then  '2 or 3
@@ -56,7 +56,7 @@ Namespace WS.Api
 
                                 ' The comparison ignores case, so "Disabled" also disables the
                                 ' entry.
-                                If split.Length = FavoriteNoTotalWidth AndAlso split(2).ToLower = "disabled" Then
+                                If split.Length = FavoriteFieldCount AndAlso split(2).ToLower = "disabled" Then
                                     item.ForeColor = DisabledColor
                                     item.Checked = False
                                 Else
@@ -176,7 +176,7 @@ Namespace WS.Api
                     k.Close()
                     Return False
                 Else
-                    Dim split As String() = locationString.Split(FavoriteDelimiter, FavoriteNoTotalWidth)
+                    Dim split As String() = locationString.Split(FavoriteDelimiter, FavoriteFieldCount)
 
                     If split.Length < 2 Then
                         ' The value is left unchanged, and the method falls through to return
@@ -222,7 +222,7 @@ Namespace WS.Api
                     Dim split() As String = CStr(k.GetValue(valueName, Nothing)).Split(FavoriteDelimiter)
 
                     If split.Length >= 2 Then  '2 or 3
-                        If Not disabled AndAlso split.Length = FavoriteNoTotalWidth AndAlso split(2).ToLower = "disabled" Then
+                        If Not disabled AndAlso split.Length = FavoriteFieldCount AndAlso split(2).ToLower = "disabled" Then
                             Continue For
                         End If
                         ' A missing key throws through k, which is not caught in this method.
