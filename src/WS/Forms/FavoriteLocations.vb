@@ -136,19 +136,19 @@ Partial Public Class FavoriteLocations
             'Some temp variables for calculations
             Dim tmpTotalHeight As Integer
             Dim tmpAreaSize As Size, tmpAreaLocation As Point
-            Dim tmpLargestHeight As Integer
+            Dim tmpTotalWidth As Integer
             Dim tmpButtonArrangeMarginX As Integer
 
             Me.Controls.AddRange(New Control() {Me.HeaderLabel, Me.MainListView, Me.ManagementButtonsLayout, Me.DialogButtonsLayout})
 
             ' The client area is 565 by 405, so the list area is 533 by 278 at (16, 59). That
             ' makes tmpTotalHeight 337, and both button rows are placed at y = 352.
-            tmpAreaSize = New Size(Me.ClientSize.Width - 15 * 2 - 2, _
-                Me.ClientSize.Height - (60 + 65) - 2)
-            tmpAreaLocation = New Point(16, 60 - 1)
+            tmpAreaSize = New Size(Me.ClientSize.Width - InitialMarginX * 2 - 2, _
+                Me.ClientSize.Height - (InitialMarginY + 65) - 2)
+            tmpAreaLocation = New Point(16, InitialMarginY - 1)
 
             tmpTotalHeight = tmpAreaLocation.Y + tmpAreaSize.Height
-            tmpButtonArrangeMarginX = 15
+            tmpButtonArrangeMarginX = InitialMarginX
 
             With Me.ManageAddMi
                 .Text = " Add..."
@@ -261,13 +261,11 @@ Partial Public Class FavoriteLocations
                 .Controls.AddRange(New Control() {Me.AddLocationButton, Me.RemoveLocationButton, Me.OpenLocationButton})
                 .ColumnCount = 3
                 .RowCount = 1
-                tmpLargestHeight = 0
+                tmpTotalWidth = 0
                 For Each tmpControl As Control In .Controls
-                    ' Despite its name, tmpLargestHeight accumulates the total width of the three
-                    ' buttons plus their horizontal margins.
-                    tmpLargestHeight += tmpControl.Width + .Margin.Horizontal
+                    tmpTotalWidth += tmpControl.Width + .Margin.Horizontal
                 Next
-                .Size = New Size(tmpLargestHeight, Me.AddLocationButton.Height + .Margin.Vertical)
+                .Size = New Size(tmpTotalWidth, Me.AddLocationButton.Height + .Margin.Vertical)
                 .Location = New Point(tmpButtonArrangeMarginX - .Margin.Left - 1, tmpTotalHeight + tmpButtonArrangeMarginX)
             End With
 
@@ -445,10 +443,9 @@ Partial Public Class FavoriteLocations
     End Sub
     Public Sub Control_ListViewItemSelectionChanged(ByVal sender As Object, ByVal e As ListViewItemSelectionChangedEventArgs)
         If TypeOf sender Is ListView Then
-            Dim tmpChangeState As Boolean = e.IsSelected
             ' Moving the selection between items raises a deselect event followed by a select
             ' event, so the buttons end up enabled.
-            Me.ManagementOptionsEnabledState(tmpChangeState)
+            Me.ManagementOptionsEnabledState(e.IsSelected)
         End If
     End Sub
     Public Sub Control_ListViewItemChecked(ByVal sender As Object, ByVal e As ItemCheckEventArgs)
