@@ -27,8 +27,8 @@ Public Class Switcher
     ''' Created in field initializers, so both receive this form before InitializeComponent and the
     ''' constructor body have run.
     ''' </summary>
-    Dim GuiApi As Gui = New Gui(CType(Me, Switcher))
-    Dim LogicBackend As Logic = New Logic(CType(Me, Switcher))
+    Dim GuiApi As Gui = New Gui(Me)
+    Dim LogicBackend As Logic = New Logic(Me)
     Declare Auto Function SystemParametersInfo Lib "user32" (ByVal uAction As Integer, _
           ByVal uParam As Integer, ByVal lpvParam As String, ByVal fuWinIni As Integer) As Integer
 
@@ -434,7 +434,7 @@ Public Class Switcher
             LoadRegistrySettings()
             ApplyRegistrySettings()
             WSNotification.Icon = ConfigIcon
-            With CType(Me, Switcher)
+            With Me
                 .BackColor = MainBackColor
                 ' The old background is disposed before it is replaced, so repeated reloads do not
                 ' keep earlier bitmaps alive.
@@ -672,7 +672,7 @@ Public Class Switcher
         Dim Wall As New Bitmap(Image.FromFile(ImageLOC))
         Dim ThumbDemo As New Bitmap(115, 65)
         Dim ThumbEdit As Graphics = Graphics.FromImage(ThumbDemo)
-        ThumbEdit.DrawImage(Wall, 0, 0, CInt(ThumbDemo.Width + 1), ThumbDemo.Height + 1)
+        ThumbEdit.DrawImage(Wall, 0, 0, ThumbDemo.Width + 1, ThumbDemo.Height + 1)
         If FileIO.FileSystem.FileExists(WSAppData.ToString.Remove(WSAppData.ToString.Count - 1)) = False Then FileIO.FileSystem.CreateDirectory(WSAppData.ToString.Remove(WSAppData.ToString.Count - 1))
         If FileIO.FileSystem.FileExists(WSAppData & "Wall" & CurrentWallaperSlot & "_Thumb.png") Then FileIO.FileSystem.DeleteFile(WSAppData & "Wall" & CurrentWallaperSlot & "_Thumb.png")
         Create_ThumbnailSTR = ThumbDemo.Save(WSAppData & "Wall" & CurrentWallaperSlot & "_Thumb.png", Imaging.ImageFormat.Png)
@@ -693,7 +693,7 @@ L0:
                     Using grp As Graphics = Graphics.FromImage(newThumbnail)
                         ' Drawing to 116x66 runs one pixel past each edge, so the scaled image
                         ' covers the whole bitmap; the extra pixels are clipped.
-                        grp.DrawImage(sourceImage, 0, 0, CInt(newThumbnail.Width + 1), newThumbnail.Height + 1)
+                        grp.DrawImage(sourceImage, 0, 0, newThumbnail.Width + 1, newThumbnail.Height + 1)
                         SetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", "Wall" & CurrentWallaperSlot & "_Thumb", Wallpaper_Switcher.Cypher_BytesfromImage(newThumbnail), RegistryValueKind.Binary)
                         Return True
                     End Using
@@ -715,7 +715,7 @@ L0:
             Using fileImage As Image = Bitmap.FromFile(fileLocation), sourceImage As New Bitmap(fileImage)
                 Dim newThumbnail As New Bitmap(115, 65)
                 Using grp As Graphics = Graphics.FromImage(newThumbnail)
-                    grp.DrawImage(sourceImage, 0, 0, CInt(newThumbnail.Width + 1), newThumbnail.Height + 1)
+                    grp.DrawImage(sourceImage, 0, 0, newThumbnail.Width + 1, newThumbnail.Height + 1)
                     Return newThumbnail
                 End Using
             End Using
@@ -757,9 +757,9 @@ L0:
             ' As in BrowseWallpaper, for GDI+ under Mono.
             ImageLocation = ImageLocation.Replace("\"c, Path.DirectorySeparatorChar)
             Using sourceImage As Image = Bitmap.FromFile(ImageLocation), baseImage As New Bitmap(sourceImage)
-                Using exportImage As Bitmap = New Bitmap(CType(baseImage.Width, Integer), CType(baseImage.Height, Integer))
+                Using exportImage As Bitmap = New Bitmap(baseImage.Width, baseImage.Height)
                     Using grp As Graphics = Graphics.FromImage(exportImage)
-                        grp.DrawImage(baseImage, 0, 0, CType(exportImage.Width, Integer), CType(exportImage.Height, Integer))
+                        grp.DrawImage(baseImage, 0, 0, exportImage.Width, exportImage.Height)
                         ' WSAppData is used as a plain prefix, so it must end with a path
                         ' separator.
                         If Directory.Exists(WSAppData) = False Then Directory.CreateDirectory(WSAppData)
