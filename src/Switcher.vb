@@ -1254,33 +1254,33 @@ L0:
             ' A cbData of 0 gives an empty array and an empty string, which matches no command.
             Dim bytes As Byte() = New Byte(cds.cbData - 1) {}
             Marshal.Copy(cds.lpData, bytes, 0, cds.cbData)
-            Dim connectionString As String = Encoding.Unicode.GetString(bytes)
+            Dim command As String = Encoding.Unicode.GetString(bytes)
             ' Codes are compared exactly, case included.
-            If connectionString = "0a01" Then
+            If command = "0a01" Then
                 WSFullExit(True)
-            ElseIf connectionString = "0a02" Then
+            ElseIf command = "0a02" Then
                 WSFullExit(False)
-            ElseIf connectionString = "0a03" Then
+            ElseIf command = "0a03" Then
                 ' DefClose must be True before Restart. Otherwise FormClosing cancels the close
                 ' and only minimizes the window.
                 DefClose = True
                 WSNotification.Dispose()
                 Application.Restart()
-            ElseIf connectionString = "0a04" Then
+            ElseIf command = "0a04" Then
                 ' With DefClose False, Close ends up in FormClosing, which cancels and minimizes
                 ' instead of exiting.
                 DefClose = False
                 Close()
-            ElseIf connectionString = "0a05" Then
-            ElseIf connectionString = "0a06" Then
+            ElseIf command = "0a05" Then
+            ElseIf command = "0a06" Then
                 WSConfig()
-            ElseIf connectionString = "0a07" Then
-            ElseIf connectionString = "ws0a01" Then 'Switch Wallpaper
+            ElseIf command = "0a07" Then
+            ElseIf command = "ws0a01" Then 'Switch Wallpaper
                 ' SetWallSlot is set to Switch before SwitchImage runs.
                 SetWallSlot = WallSlotOptions.Switch : SwitchImage()
-            ElseIf connectionString = "ws0a02" Then 'Open Wallpaper Browse Dialog
+            ElseIf command = "ws0a02" Then 'Open Wallpaper Browse Dialog
                 BrowseWallpaper()
-            ElseIf connectionString = "ws0a03" Then 'Apply New Theme Settings
+            ElseIf command = "ws0a03" Then 'Apply New Theme Settings
                 LoadGuiSettings()
             End If
             ' Result is 1 for every WM_COPYDATA, including unknown strings and the codes whose
