@@ -1075,10 +1075,6 @@ Friend Class Startup
 
             Dim LauncherAssembly As [Assembly] = Nothing
             Dim LauncherClass As Type = Nothing
-            Dim LauncherMain As [Assembly] = Nothing
-            Dim LauncherInvokeStr As String = Nothing
-            Dim LauncherInvokeType As Type = Nothing
-            Dim LauncherInvokeOut As Object = Nothing
 
             LauncherAssembly = [Assembly].LoadFrom(CoreSTR + "\Launcher.exe")
             LauncherClass = LauncherAssembly.GetType("Launcher.main")
@@ -1103,10 +1099,6 @@ Friend Class Startup
 
             Dim LauncherAssembly As [Assembly] = Nothing
             Dim LauncherClass As Type = Nothing
-            Dim LauncherMain As [Assembly] = Nothing
-            Dim LauncherInvokeStr As String = Nothing
-            Dim LauncherInvokeType As Type = Nothing
-            Dim LauncherInvokeOut As Object = Nothing
             Dim newform As System.Windows.Forms.CommonDialog = Nothing
 
             LauncherAssembly = [Assembly].LoadFrom(CoreSTR + "\Launcher.exe")
@@ -1154,7 +1146,6 @@ Friend Class Startup
         Try
             If TypeOf sender Is System.Windows.Forms.MenuItem Then
                 Dim senderMI As System.Windows.Forms.MenuItem = CType(sender, MenuItem)
-                Dim WSPelronorOnline As Startup.PelronorOnline = New Startup.PelronorOnline(AddressOf WSPelronorOnlineMI)
 
                 ' The links are loaded through Cypher.dll only on the first click.
                 If PelronorOnlineLinks Is Nothing Then
