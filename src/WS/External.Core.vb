@@ -24,10 +24,7 @@ Public Module Wallpaper_Switcher
 
         Dim CypherASS As Assembly = Nothing
         Dim CypherPath As String = Nothing, CypherIcon As Icon
-        Dim CypherCoreIntegrationClass As Type = Nothing, CypherInvokeMember As System.Reflection.BindingFlags
-        CypherIcon = Nothing
-        CypherPath = Nothing
-        Dim CypherIntegeration_Private As Type = Nothing
+        Dim CypherCoreIntegrationClass As Type = Nothing
 
         ' When the CoreSTR value is absent, the fixed default install path is used instead.
         If Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "CoreSTR", Nothing) = Nothing Then
@@ -70,8 +67,6 @@ L0:
         Dim CypherASS As Assembly = Nothing
         Dim CypherCoreIntegrationClass As Type = Nothing
         Dim Bytes As Byte() = Nothing
-        CypherPath = Nothing
-        Dim CypherIntegeration_Private As Type = Nothing
 
         If Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "CoreSTR", Nothing) = Nothing Then
             CypherPath = "C:\Program Files\Pelronor\Launcher\Cypher.dll"
@@ -122,10 +117,7 @@ L0:
 
         Dim CypherASS As Assembly = Nothing
         Dim CypherPath As String = Nothing, customhandler As DialogResult
-        Dim CypherCoreIntegrationClass As Type = Nothing, CypherInvokeMember As System.Reflection.BindingFlags
-        customhandler = Nothing
-        CypherPath = Nothing
-        Dim CypherIntegeration_Private As Type = Nothing
+        Dim CypherCoreIntegrationClass As Type = Nothing
 
         If Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "CoreSTR", Nothing) = Nothing Then
             CypherPath = "C:\Program Files\Pelronor\Launcher\Cypher.dll"
@@ -169,10 +161,7 @@ L0:
 
         Dim CypherASS As Assembly = Nothing
         Dim CypherPath As String = Nothing, customhandler As DialogResult
-        Dim CypherCoreIntegrationClass As Type = Nothing, CypherInvokeMember As System.Reflection.BindingFlags
-        customhandler = Nothing
-        CypherPath = Nothing
-        Dim CypherIntegeration_Private As Type = Nothing
+        Dim CypherCoreIntegrationClass As Type = Nothing
 
         If Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "CoreSTR", Nothing) = Nothing Then
             CypherPath = "C:\Program Files\Pelronor\Launcher\Cypher.dll"
@@ -210,10 +199,7 @@ L0:
 
         Dim CypherASS As Assembly = Nothing
         Dim CypherPath As String = Nothing, customhandler As Boolean
-        Dim CypherCoreIntegrationClass As Type = Nothing, CypherInvokeMember As System.Reflection.BindingFlags
-        customhandler = Nothing
-        CypherPath = Nothing
-        Dim CypherIntegeration_Private As Type = Nothing
+        Dim CypherCoreIntegrationClass As Type = Nothing
 
         If Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "CoreSTR", Nothing) = Nothing Then
             CypherPath = "C:\Program Files\Pelronor\Launcher\Cypher.dll"
@@ -247,8 +233,6 @@ L0:
         Dim CypherASS As Assembly = Nothing
         Dim CypherPath As String = Nothing
         Dim CypherCoreIntegrationClass As Type = Nothing
-        CypherPath = Nothing
-        Dim CypherIntegeration_Private As Type = Nothing
 
         If Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "CoreSTR", Nothing) = Nothing Then
             CypherPath = "C:\Program Files\Pelronor\Launcher\Cypher.dll"
@@ -285,10 +269,7 @@ L0:
 
         Dim CypherASS As Assembly = Nothing
         Dim CypherPath As String = Nothing, customhandler As Boolean
-        Dim CypherCoreIntegrationClass As Type = Nothing, CypherInvokeMember As System.Reflection.BindingFlags
-        customhandler = Nothing
-        CypherPath = Nothing
-        Dim CypherIntegeration_Private As Type = Nothing
+        Dim CypherCoreIntegrationClass As Type = Nothing
 
         If Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Pelronor", "CoreSTR", Nothing) = Nothing Then
             CypherPath = "C:\Program Files\Pelronor\Launcher\Cypher.dll"
