@@ -41,9 +41,9 @@ Namespace WS
                     Registry.SetValue(DesktopColor.RegControlPanelColors, _
                                                   "Background", _
                                                   String.Format("{0} {1} {2}", _
-                                                                CInt(newColor.R), _
-                                                                CInt(newColor.G), _
-                                                                CInt(newColor.B)), _
+                                                                newColor.R, _
+                                                                newColor.G, _
+                                                                newColor.B), _
                                                   RegistryValueKind.String)
 
                     Return True
@@ -155,9 +155,9 @@ Namespace WS
                             ' WallOne_Solid, the name read back above.
                             Registry.SetValue("HKEY_CURRENT_USER\Software\Pelronor\Wallpaper Switcher", _
                                               "Wall" & wallpaperSlot & "_Solid", _
-                                              CType((currentBgColor.R & " " & _
+                                              currentBgColor.R & " " & _
                                               currentBgColor.G & " " & _
-                                              currentBgColor.B), String), _
+                                              currentBgColor.B, _
                                               RegistryValueKind.String)
                         End If
                     End With
