@@ -1203,7 +1203,7 @@ L0:
                 IMGProperties_MouseHover(sender, e)
 
                 ' Style buttons are found by name prefix, the favourite button by its exact Tag.
-                If tempCTRL.Name.ToString.Contains("WallStyle_") Then
+                If tempCTRL.Name.Contains("WallStyle_") Then
                     SetWallStyle(sender, e)
                 ElseIf tempCTRL.Tag = "Favorite" Or tempCTRL.Tag = "UnFavorite" Then
                     SetFavorite(sender, e)

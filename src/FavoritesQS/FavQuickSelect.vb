@@ -401,7 +401,7 @@ Public Class FavQuickSelect
                         ' gives "FavNavigationPrevPres". Renaming NavPrev or NavNext breaks the
                         ' image lookup.
                         .BackgroundImage = My.Resources.ResourceManager.GetObject("FavNavigation" + _
-                                                                                .Name.ToString.Substring(3) + "Pres")
+                                                                                .Name.Substring(3) + "Pres")
                     End With
                 End If
             End If
@@ -423,7 +423,7 @@ Public Class FavQuickSelect
                 ElseIf sender Is FavNavigationPrev Or sender Is FavNavigationNext Then
                     With CType(sender, Windows.Forms.Label)
                         .BackgroundImage = My.Resources.ResourceManager.GetObject("FavNavigation" + _
-                                                                                .Name.ToString.Substring(3) + "Norm")
+                                                                                .Name.Substring(3) + "Norm")
                     End With
                 End If
             End If
@@ -487,7 +487,7 @@ Public Class FavQuickSelect
             ElseIf sender Is FavNavigationPrev Or sender Is FavNavigationNext Then
                 With CType(sender, Windows.Forms.Label)
                     .BackgroundImage = My.Resources.ResourceManager.GetObject("FavNavigation" + _
-                                                                            .Name.ToString.Substring(3) + "Norm")
+                                                                            .Name.Substring(3) + "Norm")
                 End With
             End If
         Catch ax As Exception
