@@ -311,25 +311,25 @@ Namespace Pelronor.GUI
 
         Protected Overrides Sub OnMouseUp(ByVal e As MouseEventArgs)
             Try
-                Dim parentControl, parentLeft, parentRight As Integer
+                Dim callerLeft, arrowLeft, callerRight As Integer
                 Me.Cursor = Cursors.Default
                 ' Throws when Owner or BalloonCaller is Nothing. The catch then skips the
                 ' snap-back, but the base handler still runs.
-                parentControl = Owner.PointToScreen(BalloonCaller.Location).X
-                parentLeft = Me.Location.X + ArrowLocationX
-                parentRight = parentControl + BalloonCaller.Width
+                callerLeft = Owner.PointToScreen(BalloonCaller.Location).X
+                arrowLeft = Me.Location.X + ArrowLocationX
+                callerRight = callerLeft + BalloonCaller.Width
                 Dim balloonArrow As Integer = (Me.Location.X + (ArrowLocationX + 18)) + 10 + bPadding.X
 
                 ' Snaps the arrow back inside the caller's horizontal span. A left overshoot
                 ' aligns ArrowLocationX + BalloonPadding.X with the caller's left edge; a right
                 ' overshoot pulls the arrow inside the caller's right edge.
-                If parentLeft < parentControl Then
+                If arrowLeft < callerLeft Then
                     Me.Location = New Point( _
-                            parentControl - ArrowLocationX - bPadding.X, Me.Location.Y)
+                            callerLeft - ArrowLocationX - bPadding.X, Me.Location.Y)
 
-                ElseIf balloonArrow > parentRight Then
+                ElseIf balloonArrow > callerRight Then
                     Me.Location = New Point( _
-                        parentRight - ((ArrowLocationX) + (10) + 15) - bPadding.X, _
+                        callerRight - ((ArrowLocationX) + (10) + 15) - bPadding.X, _
                          Me.Location.Y)
 
                 End If
@@ -344,7 +344,7 @@ Namespace Pelronor.GUI
 
         Protected Overrides Sub OnMouseMove(ByVal e As System.Windows.Forms.MouseEventArgs)
             Try
-                Dim parentControl, parentLeft, parentRight As Integer
+                Dim callerLeft, arrowLeft, callerRight As Integer
                 If e.Button = Windows.Forms.MouseButtons.Left Then
                     'Moves form to a defined position 
                     If Me.AllowMovementY Then
@@ -365,25 +365,25 @@ Namespace Pelronor.GUI
                     If Not Me.AllowMovementY Then _
                                     Me.mousePos.Y = Me.Location.Y
 
-                    parentControl = Owner.PointToScreen(BalloonCaller.Location).X
-                    parentLeft = Me.Location.X + ArrowLocationX + bPadding.X
-                    parentRight = parentControl + BalloonCaller.Width
+                    callerLeft = Owner.PointToScreen(BalloonCaller.Location).X
+                    arrowLeft = Me.Location.X + ArrowLocationX + bPadding.X
+                    callerRight = callerLeft + BalloonCaller.Width
                     Dim balloonArrow As Integer = (Me.Location.X + (ArrowLocationX + 15)) + 10 + bPadding.X
 
                     'Code block checks for parent left and right border
                     'movement.
-                    Console.WriteLine(parentControl & " - " & _
-                        parentRight & " | " & balloonArrow)
+                    Console.WriteLine(callerLeft & " - " & _
+                        callerRight & " | " & balloonArrow)
 
                     ' The bounds test uses the current Location, not the new one, so one move can
                     ' carry the arrow past the caller. Movement then stops and OnMouseUp snaps it
                     ' back.
-                    If (parentLeft >= parentControl AndAlso _
-                            balloonArrow <= parentRight) Then
+                    If (arrowLeft >= callerLeft AndAlso _
+                            balloonArrow <= callerRight) Then
                         'Continues movement
                         Me.Location = Me.mousePos
 
-                    End If ' parentLeft >= parentControl AndAlso balloonArrow <= parentRight
+                    End If ' arrowLeft >= callerLeft AndAlso balloonArrow <= callerRight
 
                 End If ' e.Button = Windows.Forms.MouseButtons.Left
             Catch ex As Exception
