@@ -54,7 +54,6 @@ Friend Class Startup
     Protected Friend Shared WsPelronorOnlineFlattrMi As New MenuItem
     Protected Friend Shared WSExitMI As New MenuItem
     Private PelronorOnlineLinks() As String
-    Public Delegate Sub PelronorOnline(ByVal sender As Object, ByVal e As System.EventArgs)
 
     Protected Friend Shared ControlPanelRegSTR As String = "HKEY_CURRENT_USER\Control Panel\Desktop"
     Protected Friend Shared MainBackColor As Color = New Color
